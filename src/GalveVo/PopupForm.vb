@@ -1,0 +1,18 @@
+Namespace GalveVo
+''' <summary>
+''' The hub: one button per screen, each opened as a modeless window.
+''' </summary>
+Public Class PopupForm
+
+    Private Sub PopupForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        For Each Item As Control In Me.Controls
+            Item.Text = PlainHelper.Translate(Item.Text)
+        Next
+        Me.Text = PlainHelper.Translate(Me.Text)
+    End Sub
+
+    Private Sub ExitButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ExitButton.Click
+        Me.DialogResult = DialogResult.Abort
+    End Sub
+End Class
+End Namespace
