@@ -14,6 +14,7 @@ Public Class StartTests
         UI.Run(AddressOf GalveVo.LaunchApp.Main)
         Assert.Contains("Exit", Texts)
         Assert.True(Hub.IsDisposed OrElse Not Hub.Visible)
+        Assert.True(GalveVo.ProjectCache.StopCardThreadRunning, "the card watcher is told to stop")
     End Sub
 
     <Fact>

@@ -18,7 +18,7 @@ Public Class DPAPI
 
     Private Declare Auto Function CryptProtectData Lib "crypt32.dll" (ByRef pPlainText As DATA_BLOB, ByVal szDescription As String, ByRef pEntropy As DATA_BLOB, ByVal pReserved As IntPtr, ByRef pPrompt As CRYPTPROTECT_PROMPTSTRUCT, ByVal dwFlags As Integer, ByRef pCipherText As DATA_BLOB) As Boolean
 
-    Private Declare Auto Function CryptUnprotectData Lib "crypt32.dll" (ByRef pCipherText As DATA_BLOB, ByRef pszDescription As String, ByRef pEntropy As DATA_BLOB, ByVal pReserved As IntPtr, ByRef pPrompt As CRYPTPROTECT_PROMPTSTRUCT, ByVal dwFlags As Integer, ByRef pPlainText As DATA_BLOB) As Boolean
+    Private Declare Unicode Function CryptUnprotectData Lib "crypt32.dll" (ByRef pCipherText As DATA_BLOB, ByRef pszDescription As String, ByRef pEntropy As DATA_BLOB, ByVal pReserved As IntPtr, ByRef pPrompt As CRYPTPROTECT_PROMPTSTRUCT, ByVal dwFlags As Integer, ByRef pPlainText As DATA_BLOB) As Boolean
 
     Private Const CRYPTPROTECT_UI_FORBIDDEN As Integer = 1
     Private Const CRYPTPROTECT_LOCAL_MACHINE As Integer = 4

@@ -18,8 +18,26 @@ Partial Class PopupForm
 
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
+        Me.RDPFileButton = New System.Windows.Forms.Button()
+        Me.ConnectButton = New System.Windows.Forms.Button()
         Me.ExitButton = New System.Windows.Forms.Button()
         Me.SuspendLayout()
+        '
+        'RDPFileButton
+        '
+        Me.RDPFileButton.Location = New System.Drawing.Point(12, 12)
+        Me.RDPFileButton.Name = "RDPFileButton"
+        Me.RDPFileButton.Size = New System.Drawing.Size(200, 24)
+        Me.RDPFileButton.TabIndex = 0
+        Me.RDPFileButton.Text = "Remote Desktop file"
+        '
+        'ConnectButton
+        '
+        Me.ConnectButton.Location = New System.Drawing.Point(12, 102)
+        Me.ConnectButton.Name = "ConnectButton"
+        Me.ConnectButton.Size = New System.Drawing.Size(200, 24)
+        Me.ConnectButton.TabIndex = 3
+        Me.ConnectButton.Text = "Connect..."
         '
         'ExitButton
         '
@@ -34,6 +52,8 @@ Partial Class PopupForm
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(224, 168)
+        Me.Controls.Add(Me.RDPFileButton)
+        Me.Controls.Add(Me.ConnectButton)
         Me.Controls.Add(Me.ExitButton)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
@@ -44,6 +64,8 @@ Partial Class PopupForm
         Me.ResumeLayout(False)
 
     End Sub
+    Friend WithEvents RDPFileButton As System.Windows.Forms.Button
+    Friend WithEvents ConnectButton As System.Windows.Forms.Button
     Friend WithEvents ExitButton As System.Windows.Forms.Button
 End Class
 End Namespace

@@ -11,6 +11,15 @@ Public Class PopupForm
         Me.Text = PlainHelper.Translate(Me.Text)
     End Sub
 
+    Private Sub RDPFileButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles RDPFileButton.Click
+        Dim Screen As New RDPPassword()
+        Screen.Show()
+    End Sub
+
+    Private Sub ConnectButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ConnectButton.Click
+        DPAPI.CallRDP()
+    End Sub
+
     Private Sub ExitButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ExitButton.Click
         Me.DialogResult = DialogResult.Abort
     End Sub
