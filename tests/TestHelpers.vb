@@ -41,11 +41,44 @@ Module UI
     ''' <summary>
     ''' Starts the built program the way the README does: the runtime named rdplauncher.
     ''' </summary>
-    Public Function StartProgram() As Process
+    Public Function StartProgram(Optional ByVal Cards As String = "") As Process
         Dim Output As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
         Dim Folder As String = IO.Path.Combine(Output, "..", "..", "..", "..", "src", "bin", IO.Path.GetFileName(IO.Path.GetDirectoryName(Output)), IO.Path.GetFileName(Output))
         Dim Info As New ProcessStartInfo(IO.Path.Combine(Folder, "rdplauncher"), """" & IO.Path.Combine(Folder, "rdplauncher.exe") & """")
         Info.UseShellExecute = False
+        If Cards <> "" Then Info.EnvironmentVariables("SELRAVIO_CARDS") = Cards
         Return Process.Start(Info)
+    End Function
+
+    ''' <summary>
+    ''' Waits until the mstsc stand-in's log, past Offset, holds Text; returns that part.
+    ''' </summary>
+    Public Function WaitForClient(ByVal Offset As Long, ByVal Text As String, Optional ByVal TimeoutMs As Integer = 20000) As String
+        Dim Watch = Stopwatch.StartNew()
+        Do
+            Dim Part As String = ClientLog().Substring(CInt(Math.Min(Offset, ClientLog().Length)))
+            If Part.Contains(Text) OrElse Watch.ElapsedMilliseconds > TimeoutMs Then Return Part
+            Threading.Thread.Sleep(200)
+        Loop
+    End Function
+
+    Public Function ClientLog() As String
+        Dim Log As String = IO.Path.Combine(IO.Path.GetTempPath(), "mstsc.log")
+        If Not IO.File.Exists(Log) Then Return ""
+        Return IO.File.ReadAllText(Log)
+    End Function
+
+    Public Sub SetCspValue(ByVal Name As String, ByVal Value As String)
+        Using Key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Selravio\CSP")
+            If Value Is Nothing Then Key.DeleteValue(Name, False) Else Key.SetValue(Name, Value)
+        End Using
+        Microsoft.Win32.Registry.CurrentUser.Flush()
+    End Sub
+
+    Public Function GetCspValue(ByVal Name As String) As Object
+        Using Key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Selravio\CSP")
+            If Key Is Nothing Then Return Nothing
+            Return Key.GetValue(Name)
+        End Using
     End Function
 End Module

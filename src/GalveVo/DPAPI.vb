@@ -789,6 +789,8 @@ Public Class DPAPI
                             End If
                         End If
                     End If
+                    ' A missing CSP key counts as UseUserCache 0, so its error must not stop the lookup.
+                    Err.Clear()
                     If sDecrValue <> "" Then
                         strReturn = sDecrValue
                     Else
