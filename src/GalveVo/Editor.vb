@@ -23,22 +23,22 @@ Public Class Editor
         Regvalue = ""
         ' Only "1" disables templates. HKLM is checked first, and HKCU only if HKLM is not "1". If
         ' neither is "1", both keys are written as "0".
-        Regvalue = Trim(get_RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplates", True, False))
+        Regvalue = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplates", True, False))
 
         If Regvalue <> "1" Then
             Regvalue = ""
         End If
 
         If Regvalue = "" Then
-            Regvalue = Trim(get_RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplates", True, False))
+            Regvalue = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplates", True, False))
 
             If Regvalue <> "1" Then
                 Regvalue = ""
             End If
         End If
         If Regvalue = "" Then
-            set_RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplates", True, False, "0")
-            set_RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplates", True, False, "0")
+            PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplates", True, False) = "0"
+            PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplates", True, False) = "0"
         End If
         If Regvalue = "1" Then
             ' UseTemplateFiles False makes the first fill load active data.
@@ -48,18 +48,18 @@ Public Class Editor
 
         filter.Items.Clear()
         filter.Sorted = False
-        filter.Items.Add(get_Translate("none"))
-        ToolTip1.SetToolTip(filter, get_Translate("Show only selected process"))
-        ToolTip1.SetToolTip(ComboBox3, get_Translate("Show only selected process"))
-        ToolTip1.SetToolTip(GroupBox3, get_Translate("Show only selected process"))
-        ToolTip1.SetToolTip(GroupBox1, get_Translate("Change value and do not forget to press save button"))
-        ToolTip1.SetToolTip(GroupBox2, get_Translate("Change value and do not forget to press save button"))
-        ToolTip1.SetToolTip(Simpleval, get_Translate("Change value and do not forget to press save button"))
-        ToolTip1.SetToolTip(ClassName, get_Translate("Change value and do not forget to press save button"))
-        ToolTip1.SetToolTip(classtext, get_Translate("Change value and do not forget to press save button"))
+        filter.Items.Add(PlainHelper.Translate("none"))
+        ToolTip1.SetToolTip(filter, PlainHelper.Translate("Show only selected process"))
+        ToolTip1.SetToolTip(ComboBox3, PlainHelper.Translate("Show only selected process"))
+        ToolTip1.SetToolTip(GroupBox3, PlainHelper.Translate("Show only selected process"))
+        ToolTip1.SetToolTip(GroupBox1, PlainHelper.Translate("Change value and do not forget to press save button"))
+        ToolTip1.SetToolTip(GroupBox2, PlainHelper.Translate("Change value and do not forget to press save button"))
+        ToolTip1.SetToolTip(Simpleval, PlainHelper.Translate("Change value and do not forget to press save button"))
+        ToolTip1.SetToolTip(ClassName, PlainHelper.Translate("Change value and do not forget to press save button"))
+        ToolTip1.SetToolTip(classtext, PlainHelper.Translate("Change value and do not forget to press save button"))
 
-        ToolTip1.SetToolTip(CheckBox1, get_Translate("Show password in clear text"))
-        CheckBox1.Text = get_Translate("Unmask Password")
+        ToolTip1.SetToolTip(CheckBox1, PlainHelper.Translate("Show password in clear text"))
+        CheckBox1.Text = PlainHelper.Translate("Unmask Password")
         CheckBox1.Visible = False
 
         Button1.Enabled = False
@@ -67,25 +67,25 @@ Public Class Editor
         Button5.Enabled = False
         Button6.Enabled = False
 
-        Button3.Text = get_Translate(Button3.Text)
-        Button4.Text = get_Translate(Button4.Text)
-        Label1.Text = get_Translate(Label1.Text)
-        Label2.Text = get_Translate(Label2.Text)
-        Label3.Text = get_Translate(Label3.Text)
+        Button3.Text = PlainHelper.Translate(Button3.Text)
+        Button4.Text = PlainHelper.Translate(Button4.Text)
+        Label1.Text = PlainHelper.Translate(Label1.Text)
+        Label2.Text = PlainHelper.Translate(Label2.Text)
+        Label3.Text = PlainHelper.Translate(Label3.Text)
 
-        Button1.Text = get_Translate("Save")
-        Button2.Text = get_Translate("Save")
+        Button1.Text = PlainHelper.Translate("Save")
+        Button2.Text = PlainHelper.Translate("Save")
 
-        ToolTip1.SetToolTip(Button1, get_Translate("Save data to XML Path"))
-        ToolTip1.SetToolTip(Button2, get_Translate("Save data to XML Path"))
+        ToolTip1.SetToolTip(Button1, PlainHelper.Translate("Save data to XML Path"))
+        ToolTip1.SetToolTip(Button2, PlainHelper.Translate("Save data to XML Path"))
 
-        ToolTip1.SetToolTip(Button3, get_Translate("Launch tool to create template"))
-        ToolTip1.SetToolTip(Button4, get_Translate("Currently you are editing templates. To switch to active data please click here"))
+        ToolTip1.SetToolTip(Button3, PlainHelper.Translate("Launch tool to create template"))
+        ToolTip1.SetToolTip(Button4, PlainHelper.Translate("Currently you are editing templates. To switch to active data please click here"))
 
-        Button5.Text = get_Translate("Save as active")
-        Button6.Text = get_Translate("Save as active")
-        ToolTip1.SetToolTip(Button5, get_Translate("Save data activated"))
-        ToolTip1.SetToolTip(Button6, get_Translate("Save data activated"))
+        Button5.Text = PlainHelper.Translate("Save as active")
+        Button6.Text = PlainHelper.Translate("Save as active")
+        ToolTip1.SetToolTip(Button5, PlainHelper.Translate("Save data activated"))
+        ToolTip1.SetToolTip(Button6, PlainHelper.Translate("Save data activated"))
 
         ComboBox1.Visible = False
         ComboBox2.Visible = False
@@ -166,13 +166,13 @@ Public Class Editor
         Err.Clear()
         Regvalue = ""
         ' Same rule as for DisableTemplates: only "1" hides the template creator button.
-        Regvalue = Trim(get_RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplateCreator", True, False))
+        Regvalue = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplateCreator", True, False))
 
         If Regvalue <> "1" Then
             Regvalue = ""
         End If
         If Regvalue = "" Then
-            Regvalue = Trim(get_RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplateCreator", True, False))
+            Regvalue = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplateCreator", True, False))
         End If
 
         If Regvalue <> "1" Then
@@ -180,8 +180,8 @@ Public Class Editor
         End If
 
         If Regvalue = "" Then
-            set_RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplateCreator", True, False, "0")
-            set_RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplateCreator", True, False, "0")
+            PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableTemplateCreator", True, False) = "0"
+            PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\DisableTemplateCreator", True, False) = "0"
         End If
 
         If Regvalue = "1" Then
@@ -265,7 +265,7 @@ Public Class Editor
             ' save() looks up the entry through this Tag, so it must stay the index into
             ' Items2Monitor.
             Node.Tag = Count
-            Node.ToolTipText = get_Translate("Every node represents one text field or button")
+            Node.ToolTipText = PlainHelper.Translate("Every node represents one text field or button")
             Node.FilePath = Trim(Items2Monitor(Count).DataFilePath)
 
             NodeA = Nothing
@@ -273,19 +273,19 @@ Public Class Editor
             ' save(). Renaming one changes which fields are read-only or saved.
             NodeA = New EnumWindows.TreeNodeEx("Comment", Trim(Items2Monitor(Count).Comment))
             NodeA.VariableName = "Comment"
-            NodeA.ToolTipText = get_Translate("Comment")
+            NodeA.ToolTipText = PlainHelper.Translate("Comment")
             Node.Nodes.Add(NodeA)
 
             NodeA = Nothing
             NodeA = New EnumWindows.TreeNodeEx("Question", Trim(Items2Monitor(Count).Question))
             NodeA.VariableName = "Question"
-            NodeA.ToolTipText = get_Translate("If a value is not set Selravio will ask on first use for the value. Please define the text for the dialog here.")
+            NodeA.ToolTipText = PlainHelper.Translate("If a value is not set Selravio will ask on first use for the value. Please define the text for the dialog here.")
             Node.Nodes.Add(NodeA)
 
             NodeI = Nothing
             NodeI = New EnumWindows.TreeNodeEx("Process Name", Trim(Items2Monitor(Count).ProcessName))
             NodeI.VariableName = "Process Name"
-            NodeI.ToolTipText = get_Translate("Name of process to trigger this event")
+            NodeI.ToolTipText = PlainHelper.Translate("Name of process to trigger this event")
             ' Duplicates are allowed here and dropped when ComboBox3 is rebuilt. filter is cleared
             ' only in Form1_Load, so names accumulate across refills.
             filter.Items.Add(Trim(Items2Monitor(Count).ProcessName))
@@ -294,31 +294,31 @@ Public Class Editor
             NodeC = Nothing
             NodeC = New EnumWindows.TreeNodeEx("XML Path", Trim(Items2Monitor(Count).DataFilePath))
             NodeC.VariableName = "XML Path"
-            NodeC.ToolTipText = get_Translate("Path of data file")
+            NodeC.ToolTipText = PlainHelper.Translate("Path of data file")
             Node.Nodes.Add(NodeC)
 
             NodeB = Nothing
             NodeB = New EnumWindows.TreeNodeEx("Is Button", Trim(Items2Monitor(Count).isButton))
             NodeB.VariableName = "Is Button"
-            NodeB.ToolTipText = get_Translate("Defines if control is a button or not. Usually should not be changed")
+            NodeB.ToolTipText = PlainHelper.Translate("Defines if control is a button or not. Usually should not be changed")
             Node.Nodes.Add(NodeB)
 
             NodePA = Nothing
             NodePA = New EnumWindows.TreeNodeEx("Process Priority", Trim(Items2Monitor(Count).Priority))
             NodePA.VariableName = "Process Priority"
-            NodePA.ToolTipText = get_Translate("Priority from 0 to 100. Defines in which order the events are called. Button priorities should be higher that text field priorities")
+            NodePA.ToolTipText = PlainHelper.Translate("Priority from 0 to 100. Defines in which order the events are called. Button priorities should be higher that text field priorities")
             Node.Nodes.Add(NodePA)
 
             NodeP = Nothing
             ' Display only. It has no VariableName and no matching branch in save(), so the
             ' position is never written back.
             NodeP = New EnumWindows.TreeNodeEx("Control Position", "T: " & Trim(Items2Monitor(Count).Top) & ", L:" & Trim(Items2Monitor(Count).Left) & ", W:" & Trim(Items2Monitor(Count).Width) & ", H:" & Trim(Items2Monitor(Count).Height))
-            NodeP.ToolTipText = get_Translate("Position of the control. Must not be changed!")
+            NodeP.ToolTipText = PlainHelper.Translate("Position of the control. Must not be changed!")
             Node.Nodes.Add(NodeP)
 
             NodeCI = Nothing
             NodeCI = New EnumWindows.TreeNodeEx("Controls", "")
-            NodeCI.ToolTipText = get_Translate("Control Chain")
+            NodeCI.ToolTipText = PlainHelper.Translate("Control Chain")
 
             CountItem = 0
 
@@ -329,13 +329,13 @@ Public Class Editor
                 ' because this branch is checked first.
                 If CountItem = 0 Then
                     NodePath = "0 - Control Item"
-                    NodeTypeInfo = get_Translate("Define here the content of your form field")
+                    NodeTypeInfo = PlainHelper.Translate("Define here the content of your form field")
                 ElseIf CountItem = UBound(Items2Monitor(Count).ItemPath) Then
                     NodePath = UBound(Items2Monitor(Count).ItemPath) & " - Process Item"
-                    NodeTypeInfo = get_Translate("Change or delete value if event is not triggert. The class should not be changed")
+                    NodeTypeInfo = PlainHelper.Translate("Change or delete value if event is not triggert. The class should not be changed")
                 Else
                     NodePath = CountItem
-                    NodeTypeInfo = get_Translate("Change or delete value if event is not triggert. The class should not be changed")
+                    NodeTypeInfo = PlainHelper.Translate("Change or delete value if event is not triggert. The class should not be changed")
                 End If
 
                 NodePS = Nothing
@@ -428,7 +428,7 @@ done2:
         If Items2Monitor.Length > 4 Then
             If Licenses < 1 Then
                 ReDim Preserve Items2Monitor(3)
-                MsgBox(get_Translate("Only 4 Items allowed in Free Edition of Selravio SSO!"), MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, get_Translate("Licensing"))
+                MsgBox(PlainHelper.Translate("Only 4 Items allowed in Free Edition of Selravio SSO!"), MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, PlainHelper.Translate("Licensing"))
             End If
         End If
         Dim NewCount As Integer
@@ -766,12 +766,12 @@ done2:
         ' SaveUserBased stays True for the life of the form.
         If SaveUserBased = False Then
             ForceSaveUser = ""
-            ForceSaveUser = get_RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False)
+            ForceSaveUser = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False)
             If Not ForceSaveUser = "1" And Not ForceSaveUser = "0" Then ForceSaveUser = ""
             If Trim(ForceSaveUser) = "" Then
                 ForceSaveUser = "1"
                 SaveUserBased = True
-                set_RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False, ForceSaveUser)
+                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False) = ForceSaveUser
             End If
             If Not ForceSaveUser = "1" And Not ForceSaveUser = "0" Then ForceSaveUser = ""
             If ForceSaveUser = "1" Then
@@ -779,12 +779,12 @@ done2:
             End If
         End If
         If SaveUserBased = False Then
-            ForceSaveUser = get_RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False)
+            ForceSaveUser = PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False)
             If Not ForceSaveUser = "1" And Not ForceSaveUser = "0" Then ForceSaveUser = ""
             If Trim(ForceSaveUser) = "" Then
                 ForceSaveUser = "1"
                 SaveUserBased = True
-                set_RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False, ForceSaveUser)
+                PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False) = ForceSaveUser
             End If
             If ForceSaveUser = "1" Then
                 SaveUserBased = True
@@ -872,7 +872,7 @@ Exitsub:
 
             ' Only HKLM is consulted, and a missing or invalid value is written as "0". "1" hides
             ' Button5 and Button6 while editing active data.
-            Regvalue = Trim(get_RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False))
+            Regvalue = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False))
 
             If Not Regvalue = "1" And Not Regvalue = "0" Then
                 Regvalue = ""
@@ -880,7 +880,7 @@ Exitsub:
 
             If Regvalue = "" Then
                 Regvalue = "0"
-                set_RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False, Regvalue)
+                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False) = Regvalue
             End If
 
             If Regvalue = "1" Then
@@ -889,24 +889,24 @@ Exitsub:
             End If
 
             UseTemplateFiles = False
-            Button4.Text = get_Translate("Use template files")
-            Me.Text = get_Translate("Selravio SSO Data Editor")
+            Button4.Text = PlainHelper.Translate("Use template files")
+            Me.Text = PlainHelper.Translate("Selravio SSO Data Editor")
 
-            Button5.Text = get_Translate("Save as template")
-            Button6.Text = get_Translate("Save as template")
-            ToolTip1.SetToolTip(Button4, get_Translate("Currently you are editing active data. To switch to template data please click here"))
+            Button5.Text = PlainHelper.Translate("Save as template")
+            Button6.Text = PlainHelper.Translate("Save as template")
+            ToolTip1.SetToolTip(Button4, PlainHelper.Translate("Currently you are editing active data. To switch to template data please click here"))
         Else
             ' Leaving active mode always shows Button5 and Button6 again. Form1_Load hides them
             ' afterwards when templates are off.
             UseTemplateFiles = True
-            Button4.Text = get_Translate("Use data files")
-            Me.Text = get_Translate("Selravio SSO Template Editor")
+            Button4.Text = PlainHelper.Translate("Use data files")
+            Me.Text = PlainHelper.Translate("Selravio SSO Template Editor")
             Button5.Visible = True
-            Button5.Text = get_Translate("Save as active")
+            Button5.Text = PlainHelper.Translate("Save as active")
             Button6.Visible = True
-            Button6.Text = get_Translate("Save as active")
+            Button6.Text = PlainHelper.Translate("Save as active")
 
-            ToolTip1.SetToolTip(Button4, get_Translate("Currently you are editing templates. To switch to active data please click here"))
+            ToolTip1.SetToolTip(Button4, PlainHelper.Translate("Currently you are editing templates. To switch to active data please click here"))
         End If
 
         GroupBox1.Enabled = False
@@ -1045,13 +1045,13 @@ Exitsub:
         ' Only "1" is kept between calls, and "0" is checked again each time. HKCU is read when
         ' HKLM is not "1". If neither holds "1" or "0", both are written as "0".
         If AllowNodeDeletion = "" Then
-            AllowNodeDeletion = Trim(get_RegistryRW_STR("HKLM\Software\Selravio\SSO\AllowNodeDeletion", False, False))
+            AllowNodeDeletion = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\AllowNodeDeletion", False, False))
         End If
         If AllowNodeDeletion <> "1" Then
             AllowNodeDeletion = ""
         End If
         If AllowNodeDeletion = "" Then
-            AllowNodeDeletion = Trim(get_RegistryRW_STR("HKCU\Software\Selravio\SSO\AllowNodeDeletion", False, False))
+            AllowNodeDeletion = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\AllowNodeDeletion", False, False))
         End If
 
         If Not AllowNodeDeletion = "1" And Not AllowNodeDeletion = "0" Then
@@ -1059,8 +1059,8 @@ Exitsub:
         End If
         If AllowNodeDeletion = "" Then
             AllowNodeDeletion = "0"
-            set_RegistryRW_STR("HKCU\Software\Selravio\SSO\AllowNodeDeletion", False, False, AllowNodeDeletion)
-            set_RegistryRW_STR("HKLM\Software\Selravio\SSO\AllowNodeDeletion", False, False, AllowNodeDeletion)
+            PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\AllowNodeDeletion", False, False) = AllowNodeDeletion
+            PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\AllowNodeDeletion", False, False) = AllowNodeDeletion
         End If
         Err.Clear()
     End Sub

@@ -19,6 +19,8 @@ Partial Class PopupForm
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.RDPFileButton = New System.Windows.Forms.Button()
+        Me.EditorButton = New System.Windows.Forms.Button()
+        Me.TemplateCreatorButton = New System.Windows.Forms.Button()
         Me.ConnectButton = New System.Windows.Forms.Button()
         Me.ExitButton = New System.Windows.Forms.Button()
         Me.SuspendLayout()
@@ -30,6 +32,22 @@ Partial Class PopupForm
         Me.RDPFileButton.Size = New System.Drawing.Size(200, 24)
         Me.RDPFileButton.TabIndex = 0
         Me.RDPFileButton.Text = "Remote Desktop file"
+        '
+        'EditorButton
+        '
+        Me.EditorButton.Location = New System.Drawing.Point(12, 42)
+        Me.EditorButton.Name = "EditorButton"
+        Me.EditorButton.Size = New System.Drawing.Size(200, 24)
+        Me.EditorButton.TabIndex = 1
+        Me.EditorButton.Text = "SSO data editor"
+        '
+        'TemplateCreatorButton
+        '
+        Me.TemplateCreatorButton.Location = New System.Drawing.Point(12, 72)
+        Me.TemplateCreatorButton.Name = "TemplateCreatorButton"
+        Me.TemplateCreatorButton.Size = New System.Drawing.Size(200, 24)
+        Me.TemplateCreatorButton.TabIndex = 2
+        Me.TemplateCreatorButton.Text = "Template creator"
         '
         'ConnectButton
         '
@@ -53,6 +71,8 @@ Partial Class PopupForm
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(224, 168)
         Me.Controls.Add(Me.RDPFileButton)
+        Me.Controls.Add(Me.EditorButton)
+        Me.Controls.Add(Me.TemplateCreatorButton)
         Me.Controls.Add(Me.ConnectButton)
         Me.Controls.Add(Me.ExitButton)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
@@ -65,6 +85,8 @@ Partial Class PopupForm
 
     End Sub
     Friend WithEvents RDPFileButton As System.Windows.Forms.Button
+    Friend WithEvents EditorButton As System.Windows.Forms.Button
+    Friend WithEvents TemplateCreatorButton As System.Windows.Forms.Button
     Friend WithEvents ConnectButton As System.Windows.Forms.Button
     Friend WithEvents ExitButton As System.Windows.Forms.Button
 End Class

@@ -16,6 +16,16 @@ Public Class PopupForm
         Screen.Show()
     End Sub
 
+    Private Sub EditorButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles EditorButton.Click
+        Dim Screen As New EnumWindows.Editor()
+        Screen.Show()
+    End Sub
+
+    Private Sub TemplateCreatorButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TemplateCreatorButton.Click
+        Dim Screen As New EnumWindows.TemplateCreator()
+        Screen.Show()
+    End Sub
+
     Private Sub ConnectButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ConnectButton.Click
         DPAPI.CallRDP()
     End Sub
