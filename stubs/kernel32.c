@@ -306,72 +306,75 @@ static int list_copy_wide(list_t *l, uint16_t *buf, int size)
     return count;
 }
 
-static void section_names(ini_t *ini, list_t *l)
-{
-    for (size_t i = 0; i < ini->count; i++) {
-        const char *h = header_of(ini->lines[i]);
-        if (h) list_add(l, h);
-    }
-}
+typedef enum { SECTION_NAMES, KEY_NAMES, SECTION_LINES } list_kind;
 
-static void section_lines(ini_t *ini, const char *section, list_t *l)
+/* Reads the file and lists its section names, or a section's key names or lines. */
+static list_t read_list(const char *path, list_kind kind, const char *section)
 {
-    long header = find_section(ini, section);
-    if (header < 0) return;
-    size_t end = section_end(ini, header);
-    for (size_t i = (size_t)header + 1; i < end; i++) {
-        char *copy = strdup(ini->lines[i]);
-        char *t = trim(copy);
-        if (*t && *t != ';') list_add(l, t);
-        free(copy);
+    ini_t ini;
+    list_t l = { 0 };
+    pthread_mutex_lock(&ini_lock);
+    ini_load(path, &ini);
+    long header = kind == SECTION_NAMES || !section ? -1 : find_section(&ini, section);
+    size_t end = header >= 0 ? section_end(&ini, header) : 0;
+    if (kind == SECTION_NAMES) {
+        for (size_t i = 0; i < ini.count; i++) {
+            const char *h = header_of(ini.lines[i]);
+            if (h) list_add(&l, h);
+        }
     }
+    for (size_t i = (size_t)header + 1; header >= 0 && i < end; i++) {
+        char name[1024]; const char *value;
+        if (kind == KEY_NAMES) {
+            if (entry_of(ini.lines[i], name, sizeof name, &value)) list_add(&l, name);
+        } else {
+            char *copy = strdup(ini.lines[i]);
+            char *t = trim(copy);
+            if (*t && *t != ';') list_add(&l, t);
+            free(copy);
+        }
+    }
+    ini_free(&ini);
+    pthread_mutex_unlock(&ini_lock);
+    return l;
 }
 
 static int profile_string(const char *section, const char *key, const char *deflt, char *buf, int size, const char *path)
 {
     if (!buf || size <= 0) return 0;
+    if (!section || !key) {
+        list_t l = read_list(path, section ? KEY_NAMES : SECTION_NAMES, section);
+        int n = list_copy(&l, buf, size);
+        free(l.data);
+        return n;
+    }
     ini_t ini;
+    const char *value = NULL;
+    char *text;
     pthread_mutex_lock(&ini_lock);
     ini_load(path, &ini);
-    list_t l = { 0 };
-    int result;
-    if (!section || !key) {
-        if (!section) section_names(&ini, &l);
-        else {
-            long header = find_section(&ini, section);
-            char name[1024]; const char *value;
-            if (header >= 0)
-                for (size_t i = header + 1; i < section_end(&ini, header); i++)
-                    if (entry_of(ini.lines[i], name, sizeof name, &value)) list_add(&l, name);
-        }
-        result = list_copy(&l, buf, size);
+    long header = find_section(&ini, section);
+    if (header >= 0 && find_key(&ini, header, key, &value) >= 0) {
+        text = strdup(value);
+        char *t = trim(text);
+        size_t n = strlen(t);
+        if (n >= 2 && (t[0] == '"' || t[0] == '\'') && t[n - 1] == t[0]) { t[n - 1] = 0; t++; }
+        memmove(text, t, strlen(t) + 1);
     } else {
-        const char *value = NULL;
-        long header = find_section(&ini, section);
-        char *text;
-        if (header >= 0 && find_key(&ini, header, key, &value) >= 0) {
-            text = strdup(value);
-            char *t = trim(text);
-            size_t n = strlen(t);
-            if (n >= 2 && (t[0] == '"' || t[0] == '\'') && t[n - 1] == t[0]) { t[n - 1] = 0; t++; }
-            memmove(text, t, strlen(t) + 1);
-        } else {
-            text = strdup(deflt ? deflt : "");
-            trim(text);
-        }
-        size_t n = strlen(text);
-        if (n > (size_t)size - 1) {
-            n = size - 1;
-            while (n > 0 && ((unsigned char)text[n] & 0xC0) == 0x80) n--;
-        }
-        memcpy(buf, text, n);
-        buf[n] = 0;
-        result = (int)utf8_chars(text, n);
-        free(text);
+        text = strdup(deflt ? deflt : "");
+        trim(text);
     }
-    free(l.data);
     ini_free(&ini);
     pthread_mutex_unlock(&ini_lock);
+    size_t n = strlen(text);
+    if (n > (size_t)size - 1) {
+        n = size - 1;
+        while (n > 0 && ((unsigned char)text[n] & 0xC0) == 0x80) n--;
+    }
+    memcpy(buf, text, n);
+    buf[n] = 0;
+    int result = (int)utf8_chars(text, n);
+    free(text);
     return result;
 }
 
@@ -381,7 +384,7 @@ static int profile_write(const char *section, const char *key, const char *value
     if (!path) return 0;
     ini_t ini;
     pthread_mutex_lock(&ini_lock);
-    if (!ini_load(path, &ini)) ini.utf16 = 0;
+    ini_load(path, &ini);
     long header = find_section(&ini, section);
     if (!key) {
         if (header >= 0) {
@@ -444,26 +447,16 @@ int WritePrivateProfileStringW(char *section, char *key, char *value, char *path
 
 int GetPrivateProfileSectionNamesA(char *buf, int size, char *path)
 {
-    ini_t ini; list_t l = { 0 };
-    pthread_mutex_lock(&ini_lock);
-    ini_load(path, &ini);
-    section_names(&ini, &l);
-    int n = list_copy(&l, buf, size);
-    free(l.data); ini_free(&ini);
-    pthread_mutex_unlock(&ini_lock);
+    int n = profile_string(NULL, NULL, NULL, buf, size, path);
     settle(path);
     return n;
 }
 
 int GetPrivateProfileSectionA(char *section, char *buf, int size, char *path)
 {
-    ini_t ini; list_t l = { 0 };
-    pthread_mutex_lock(&ini_lock);
-    ini_load(path, &ini);
-    if (section) section_lines(&ini, section, &l);
+    list_t l = section ? read_list(path, SECTION_LINES, section) : (list_t){ 0 };
     int n = list_copy(&l, buf, size);
-    free(l.data); ini_free(&ini);
-    pthread_mutex_unlock(&ini_lock);
+    free(l.data);
     settle(section); settle(path);
     return n;
 }
@@ -472,13 +465,9 @@ int GetPrivateProfileSectionA(char *section, char *buf, int size, char *path)
  * characters are written. */
 int GetPrivateProfileSectionW(char *section, uint16_t *buf, int size, char *path)
 {
-    ini_t ini; list_t l = { 0 };
-    pthread_mutex_lock(&ini_lock);
-    ini_load(path, &ini);
-    if (section) section_lines(&ini, section, &l);
+    list_t l = section ? read_list(path, SECTION_LINES, section) : (list_t){ 0 };
     int n = list_copy_wide(&l, buf, size / 2);
-    free(l.data); ini_free(&ini);
-    pthread_mutex_unlock(&ini_lock);
+    free(l.data);
     settle(section); settle(path);
     return n;
 }
