@@ -56,7 +56,8 @@ Module UI
     Public Function WaitForClient(ByVal Offset As Long, ByVal Text As String, Optional ByVal TimeoutMs As Integer = 20000) As String
         Dim Watch = Stopwatch.StartNew()
         Do
-            Dim Part As String = ClientLog().Substring(CInt(Math.Min(Offset, ClientLog().Length)))
+            Dim Log As String = ClientLog()
+            Dim Part As String = Log.Substring(CInt(Math.Min(Offset, Log.Length)))
             If Part.Contains(Text) OrElse Watch.ElapsedMilliseconds > TimeoutMs Then Return Part
             Threading.Thread.Sleep(200)
         Loop
