@@ -4,6 +4,13 @@
 ''' Runs form code on its own single-threaded apartment thread, as the program does.
 ''' </summary>
 Module UI
+    ''' <summary>
+    ''' Sets up the data folders as the program does at its start.
+    ''' </summary>
+    Sub New()
+        GalveVo.PlainHelper.PrepVirtual()
+    End Sub
+
     Public Sub Run(ByVal Work As Action, Optional ByVal TimeoutMs As Integer = 60000)
         Dim Failure As Exception = Nothing
         Dim Worker As New Threading.Thread(Sub()
