@@ -21,9 +21,17 @@ Friend Module User32
         Catch ex As InvalidOperationException
             ' The list changed while it was read; what was read stands.
         End Try
-        Dim Active As Form = Form.ActiveForm
+        Dim Active As Form = ForegroundForm(Forms)
         If Active IsNot Nothing AndAlso Forms.Remove(Active) Then Forms.Insert(0, Active)
         Return Forms.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Form.ActiveForm, or, where that is Nothing (Mono without a window manager), the open
+    ''' top-level form that contains the keyboard focus.
+    ''' </summary>
+    Private Function ForegroundForm(ByVal Forms As IEnumerable(Of Form)) As Form
+        Return If(Form.ActiveForm, Forms.FirstOrDefault(Function(f) f.TopLevel AndAlso f.ContainsFocus))
     End Function
 
     ''' <summary>
@@ -90,7 +98,7 @@ Friend Module User32
     End Function
 
     Function GetForegroundWindow() As IntPtr
-        Dim Active As Form = Form.ActiveForm
+        Dim Active As Form = ForegroundForm(TopWindows())
         If Active Is Nothing OrElse Not Active.IsHandleCreated Then Return IntPtr.Zero
         Return Active.Handle
     End Function

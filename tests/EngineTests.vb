@@ -183,6 +183,36 @@ Public Class EngineTests
                End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Pumps the UI thread's messages until Condition holds or about two seconds pass.
+    ''' </summary>
+    Private Shared Function PumpUntil(ByVal Condition As Func(Of Boolean)) As Boolean
+        Dim Watch = Stopwatch.StartNew()
+        Do Until Condition() OrElse Watch.ElapsedMilliseconds > 2000
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        Loop
+        Return Condition()
+    End Function
+
+    <Fact>
+    Public Sub TemplateCreatorLogsTheFocusedWindowUnlessEventsAreDisabled()
+        UI.Run(Sub()
+                   Dim Login As New LoginForm("Focus target")
+                   Dim Creator As New TemplateCreator()
+                   Creator.Show()
+                   Login.UserBox.Focus()
+                   Assert.True(PumpUntil(Function() Creator.ListBox1.Items.Cast(Of String).Any(Function(l) l.Contains(", Focus target, LoginForm, "))))
+                   Creator.CheckBox1.Checked = True
+                   Creator.TextBox1.Focus()
+                   PumpUntil(Function() Creator.ListBox1.Items.Count > 0)
+                   Login.PassBox.Focus()
+                   Assert.False(PumpUntil(Function() Creator.ListBox1.Items.Count > 0))
+                   Login.Close()
+                   Creator.Close()
+               End Sub)
+    End Sub
+
     <Fact>
     Public Sub AutoFillFillsFieldsThenClicksInPriorityOrder()
         UI.Run(Sub()
