@@ -99,9 +99,13 @@ Public Class EngineTests
                    Screen.Simpleval.Text = "Company login"
                    Screen.Button1.PerformClick()
                    Assert.Equal("Company login", Root.Text)
+                   Screen.TreeViewEx1.SelectedNode = Root.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "Is Button")
+                   Screen.ComboBox1.SelectedIndex = 0
+                   Screen.Button1.PerformClick()
                    Screen.Close()
                End Sub)
         Assert.Contains("<Comment>Company login</Comment>", IO.File.ReadAllText(Item.DataFilePath))
+        Assert.Contains("<isButton>true</isButton>", IO.File.ReadAllText(Item.DataFilePath))
     End Sub
 
     <Fact>
@@ -165,10 +169,11 @@ Public Class EngineTests
     <Fact>
     Public Sub TemplateCreatorSendsReadsAndClicks()
         UI.Run(Sub()
-                   Dim Login As New LoginForm()
                    Dim Creator As New TemplateCreator()
                    Creator.Show()
+                   Dim Login As New LoginForm("Login: staff")
                    Creator.CheckBox1.Checked = True
+                   Assert.Contains(Login.Handle.ToInt32() & ": Login: staff", Creator.ComboBox2.Items.Cast(Of String)())
                    Creator.TextBox1.Text = CStr(Login.UserBox.Handle.ToInt32())
                    Creator.Button1.PerformClick()
                    Assert.Equal("Hello World", Login.UserBox.Text)

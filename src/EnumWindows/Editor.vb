@@ -467,7 +467,7 @@ Public Class Editor
 
         ' Runs before the lock so that the mask is reset on every selection. The unmask box
         ' appears only for the form value of a password record.
-        If (node.isPassword = True) And (node.Tag = "isformvalue") Then
+        If (node.isPassword = True) And (CStr(node.Tag) = "isformvalue") Then
             classtext.PasswordChar = "*"
             CheckBox1.Visible = True
         End If
@@ -864,6 +864,8 @@ Public Class Editor
         On Error Resume Next
         If AfterSelectLock = False Then
             SelectedNode.NodeValue = ComboBox1.Items(ComboBox1.SelectedIndex)
+            ' Save takes the hidden text box, so it must hold the choice too.
+            Simpleval.Text = SelectedNode.NodeValue
         End If
         Err.Clear()
     End Sub

@@ -177,9 +177,10 @@ Public Class TemplateCreator
                                     Me.ComboBox1.Items.Add(Process.Name & ": " & Process.pID & ": " & Process.WindowTitle)
                                 End If
                             Next
-                            ' This runs ComboBox1_SelectedIndexChanged while CheckBox1locked is
-                            ' still True, so that handler only resets SelectedProcess and loads no
-                            ' windows. With an empty list this line throws and is skipped.
+                            ' CheckBox1locked is lifted first, so ComboBox1_SelectedIndexChanged
+                            ' loads the windows of the preselected process. With an empty list
+                            ' this line throws and is skipped.
+                            Me.CheckBox1locked = False
                             Me.ComboBox1.SelectedIndex = 0
                         End If
                     End If
@@ -220,7 +221,7 @@ Public Class TemplateCreator
                     If InStr(SelectedText, ":") > 0 Then
                         SelectedName = Trim(Split(SelectedText, ":")(0))
                         SelectedPID = Trim(Split(SelectedText, ":")(1))
-                        SelectedTitle = Trim(Split(SelectedText, ":")(2))
+                        SelectedTitle = Trim(Split(SelectedText, ":", 3)(2))
                         If SelectedName <> "" And SelectedPID <> "" Then
                             For Each Process As SelravioWindows.ProcessesProps In Processes
                                 If CStr(Process.pID) = SelectedPID Then
@@ -521,7 +522,7 @@ Public Class TemplateCreator
                 If WindowStruct.Windows.Children.Length > 0 Then
                     If Err.Number = 0 Then
                         For Each ChildWindow As ApiWindow In WindowStruct.Windows.Children
-                            If APIWin.WindowsVisible(WindowHandle) Then
+                            If APIWin.WindowsVisible(ChildWindow.hWnd) Then
                                 Me.ComboBox2.Items.Add(ChildWindow.hWnd & ": " & ChildWindow.ClassName & ": " & ChildWindow.MainWindowTitle)
                             End If
                         Next

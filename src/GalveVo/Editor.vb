@@ -475,7 +475,7 @@ done2:
         classtext.PasswordChar = ""
         ' Masking applies only to the first control item of password entries, and CheckBox1 can
         ' lift it.
-        If NodeA.isPassword And NodeA.Tag = "isformvalue" Then
+        If NodeA.isPassword And CStr(NodeA.Tag) = "isformvalue" Then
             classtext.PasswordChar = "*"
             CheckBox1.Visible = True
         End If
@@ -843,8 +843,10 @@ Exitsub:
     Private Sub ComboBox1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBox1.SelectedIndexChanged
         On Error Resume Next
         If AfterSelectLock Then Exit Sub
-        ' Updates only the node. Nothing is written to disk until Save.
+        ' Updates only the node and the hidden text box that Save takes. Nothing is written to
+        ' disk until Save.
         SelectedNode.NodeValue = ComboBox1.Items(ComboBox1.SelectedIndex)
+        Simpleval.Text = SelectedNode.NodeValue
         Err.Clear()
     End Sub
 
