@@ -15,6 +15,36 @@ Public Class RDPTests
         Return Path
     End Function
 
+    Private Shared Function OpenWindow(ByVal Match As Func(Of Form, Boolean)) As Form
+        Dim Watch = Stopwatch.StartNew()
+        Do While Watch.ElapsedMilliseconds < 10000
+            Dim Found As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso Match(f))
+            If Found IsNot Nothing Then Return Found
+            Threading.Thread.Sleep(100)
+        Loop
+        Throw New TimeoutException("the window was not shown")
+    End Function
+
+    ''' <summary>
+    ''' From another thread: types FileName into the save dialog, presses Save and confirms
+    ''' replacing a file that exists.
+    ''' </summary>
+    Private Shared Sub AnswerSaveDialog(ByVal FileName As String)
+        Dim Replacing As Boolean = IO.File.Exists(FileName)
+        Dim Answer As New Threading.Thread(Sub()
+                                               Dim Dialog As Form = OpenWindow(Function(f) f.Text = "Save Remote Desktop File as")
+                                               Dialog.BeginInvoke(New Action(Sub()
+                                                                                 Dialog.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = FileName
+                                                                                 UI.FindButton(Dialog, "Save").PerformClick()
+                                                                             End Sub))
+                                               If Not Replacing Then Return
+                                               Dim Prompt As Form = OpenWindow(Function(f) f.GetType().Name = "MessageBoxForm")
+                                               Prompt.BeginInvoke(New Action(Sub() UI.FindButton(Prompt, "OK").PerformClick()))
+                                           End Sub)
+        Answer.IsBackground = True
+        Answer.Start()
+    End Sub
+
     Private Shared Function NewCardFolder(ByVal ParamArray Lines As String()) As String
         Dim Cards As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(Cards)
@@ -49,6 +79,32 @@ Public Class RDPTests
         Assert.Contains("domain:s:CORP", Saved)
         Assert.Contains(Saved, Function(l) l.StartsWith("password 51:b:") AndAlso l.Length > 20)
         IO.File.Delete(Rdp)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsCopiesTheFileAndKeepsTheCurrentOne()
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(Folder)
+        Dim Rdp As String = Folder & "\first.rdp"
+        Dim Copy As String = Folder & "\second.rdp"
+        IO.File.WriteAllLines(Rdp, {"full address:s:saved"})
+        My.MySettings.Default.InitialDir = Folder
+        UI.Run(Sub()
+                   Dim Screen As New RDPPassword()
+                   Screen.Show()
+                   Field(Screen, "TextBox1").Text = Rdp
+                   AnswerSaveDialog(Copy)
+                   Click(Screen, "SaveAs")
+                   Assert.Equal(Copy, Field(Screen, "TextBox1").Text)
+                   ' Saved onto itself, the current file stays.
+                   AnswerSaveDialog(Copy)
+                   Click(Screen, "SaveAs")
+                   Assert.Equal(Copy, Field(Screen, "TextBox1").Text)
+                   Screen.Close()
+               End Sub)
+        Assert.Equal({"full address:s:saved"}, IO.File.ReadAllLines(Copy))
+        Assert.Equal({"full address:s:saved"}, IO.File.ReadAllLines(Rdp))
+        IO.Directory.Delete(Folder, True)
     End Sub
 
     <Fact>
@@ -91,6 +147,7 @@ Public Class RDPTests
         Dim Copy As String = Seen.Split({vbLf}, StringSplitOptions.None)(0).Replace("mstsc: ", "").Trim()
         Assert.NotEqual(Rdp, Copy)
         Assert.False(IO.File.Exists(Copy), "the filled copy is deleted")
+        Assert.NotEqual(Copy, My.MySettings.Default.rdpfile)
         Assert.Equal(Original, IO.File.ReadAllLines(Rdp))
         IO.File.Delete(Rdp)
     End Sub

@@ -466,8 +466,10 @@ Public Class DPAPI
                             Cache.AbortRDPStart = True
                         End If
                     End If
-                    sCredentials_0 = UserPassword("", "")
-                    bCredentialsRequested = True
+                    If bTriggered = False Then
+                        sCredentials_0 = UserPassword("", "")
+                        bCredentialsRequested = True
+                    End If
                 End If
             End If
             If sCredentials_0 = "@!passnotfound!@" Then
@@ -629,9 +631,10 @@ Public Class DPAPI
                                 End Select
                             End If
 
-                            ' Scanning stops once all four fields have been written, so any lines
-                            ' after that point keep their contents.
-                            If bModified = True And bDomainChanged = True And bUserNameChanged = True And bAddressChanged = True And bCryptedPassChanged = True Then Exit For
+                            ' Scanning stops once all four fields have been written and no
+                            ' signature line is left, so any lines after that point keep their
+                            ' contents.
+                            If bModified = True And bDomainChanged = True And bUserNameChanged = True And bAddressChanged = True And bCryptedPassChanged = True And Filter(arrTextLines, "signature:", True, CompareMethod.Text).Length = 0 Then Exit For
                         Next
                         ' Fields the file did not contain are appended.
                         If bAddressChanged = False And Trim(Host) <> "" Then
@@ -917,7 +920,12 @@ Public Class DPAPI
                     End If
                     If bTriggered = False Then
 
+                        Dim StoredFile As String = My.Settings.rdpfile
                         SaveRDPFile(tempRDPPath, UserName, Domain, Password, Host, True)
+                        ' SaveRDPFile stores the path it wrote, but the copy is deleted after the
+                        ' launch, so the stored file stays as it was.
+                        My.Settings.rdpfile = StoredFile
+                        My.Settings.Save()
 
                         ' Checked again because the cards can change while credentials are being
                         ' requested.
@@ -951,12 +959,15 @@ Public Class DPAPI
                             ' stays the launched process.
                             For Each processreference As System.Diagnostics.Process In System.Diagnostics.Process.GetProcesses()
                                 If LCase(processreference.ProcessName) = "mstsc" Then
+                                    ' A start time that cannot be read leaves Err set, and the
+                                    ' process is not taken.
+                                    Err.Clear()
                                     Dim deltadate As TimeSpan = operationdate - processreference.StartTime
                                     deltadate = deltadate.Duration
                                     ' After Duration the difference is absolute, so this accepts
                                     ' only processes under 2 seconds apart. 1.9 s passes and 2.0 s
                                     ' does not.
-                                    If deltadate.Days = 0 And deltadate.Hours = 0 And deltadate.Minutes = 0 Then
+                                    If Err.Number = 0 And deltadate.Days = 0 And deltadate.Hours = 0 And deltadate.Minutes = 0 Then
                                         If deltadate.Seconds < 2 Then
                                             p = processreference
                                             Exit For

@@ -23,6 +23,7 @@ Module OtherMethods
     PF.ShowDialog()
     ' Aborting the dialog quits the application.
     Exit0 = PF.DialogResult = DialogResult.Abort
+    PF.Dispose()
     PF = Nothing
     Err.Clear()
     If Exit0 = True Then

@@ -231,6 +231,9 @@ Public Class RDPPassword
                 'and array
                 If File.Exists(rdpfile) Then
                     TextBox1.Text = rdpfile
+                    ' A file without these lines must not keep the previous file's values.
+                    user.Text = ""
+                    domain.Text = ""
                     filedata = File.ReadAllLines(rdpfile)
                     If filedata.Length > 0 Then
                         ' A failed read leaves filedata empty, so the loop does not run.
@@ -403,10 +406,10 @@ Public Class RDPPassword
             If Not (NoSmartLoginInstalled) Then
                 'make sure that the smartcard module is installed
                 results = DPAPI.UserPassword(Username_Domain, PIN_Pass)
-                ' Results containing "passnotfound" are not cached, so the next call asks the card
-                ' again. Any other result is cached under the same key and is returned by
-                ' Cache.DecrValue before the card is asked.
-                If InStr(LCase(results), "passnotfound") = 0 Then
+                ' Only "user|password" results are cached: markers such as "passnotfound" or
+                ' "@!empty!@" are not, so the next call asks the card again. A cached result is
+                ' returned by Cache.DecrValue before the card is asked.
+                If InStr(LCase(results), "passnotfound") = 0 And InStr(results, "|") > 0 Then
                     'save the password as if it was an AD password so that
                     'we don't get prompted for a bad card pulled but we retain
                     'the correct password
@@ -488,18 +491,23 @@ Public Class RDPPassword
                         ' Only a full path containing "\" is accepted.
                         If InStr(.FileName, "\") > 0 Then
                             'if the directory exists, copy the file to the new filename
-                            If File.Exists(.FileName) Then
+                            ' The current file itself is not deleted: the copy then fails and
+                            ' nothing changes.
+                            If File.Exists(.FileName) And StrComp(Path.GetFullPath(.FileName), Path.GetFullPath(TextBox1.Text), CompareMethod.Text) <> 0 Then
                                 ' File.Copy does not overwrite an existing file. The dialog has
                                 ' already confirmed the overwrite.
                                 File.Delete(.FileName)
                             End If
+                            Err.Clear()
                             File.Copy(TextBox1.Text, .FileName)
                             ' The copy becomes the current file, so later saves and calls go to
-                            ' it.
-                            TextBox1.Text = .FileName
-                            ' The trailing backslash is kept, as when browsing.
-                            My.Settings.InitialDir = Strings.Left(.FileName, InStrRev(.FileName, "\"))
-                            My.Settings.Save()
+                            ' it. A failed copy leaves the current file and folder as they were.
+                            If Err.Number = 0 Then
+                                TextBox1.Text = .FileName
+                                ' The trailing backslash is kept, as when browsing.
+                                My.Settings.InitialDir = Strings.Left(.FileName, InStrRev(.FileName, "\"))
+                                My.Settings.Save()
+                            End If
                         End If
                     End If
                 End With

@@ -46,7 +46,7 @@ Module Cache
             If Trim(x) = "" Then x = "0"
             If Trim(w) = "" Then w = "0"
             If Trim(y) = "" Then y = "0"
-            If Trim(y) = "" Then y = "0"
+            If Trim(z) = "" Then z = "0"
 
             Dim aMIN As Integer = CInt(x)
             Dim bMIN As Integer = CInt(w)
