@@ -29,6 +29,16 @@ Public Class IniTests
         Dim Ini As New EnumWindows.INIDatei(Path)
         Ini.WertSchreiben("Window", "Title", "RDP Password")
         Assert.Equal("RDP Password", New EnumWindows.INIDatei(Path).WertLesen("Window", "Title"))
+        Dim NoCache As EnumWindows.INIDatei.Win32Cache = Nothing
+        Dim Model As New EnumWindows.INIDatei.IniFile(NoCache)
+        Model.SetKeyValue("A", "k", "a")
+        Model.SetKeyValue("B", "k", "b")
+        Assert.Equal("a", Model.GetKeyValue("A", "k"))
+        Assert.Equal("b", Model.GetKeyValue("B", "k"))
+        Model.SetKeyValue("A", "k", "a2")
+        Assert.Equal("b", Model.GetKeyValue("B", "k"))
+        Model.RemoveKey("B", "k")
+        Assert.Equal("", Model.GetKeyValue("B", "k"))
     End Sub
 
     <Fact>
@@ -71,6 +81,13 @@ Public Class IniTests
         Model.RenameKey("New", "name", "title")
         Model.RemoveKey("New", "gone")
         Model.SetKeyValue("New", "added", "yes")
+        Assert.Equal("yes", Model.GetKeyValue("New", "added"))
+        Model.SetKeyValue("Other", "added", "no")
+        Assert.Equal("yes", Model.GetKeyValue("New", "added"))
+        Assert.Equal("no", Model.GetKeyValue("Other", "added"))
+        Model.RemoveKey("Other", "added")
+        Assert.Equal("", Model.GetKeyValue("Other", "added"))
+        Model.SetKeyValue("New", "city", "Köln")
         Model.Save(Path)
         Dim Loaded As New INIDatei.IniFile()
         Loaded.Load(Path)
@@ -78,6 +95,7 @@ Public Class IniTests
         Assert.DoesNotContain("Old", Loaded.SectionsARR)
         Assert.Equal("first", Loaded.GetKeyValue("New", "title"))
         Assert.Equal("yes", Loaded.GetKeyValue("New", "added"))
+        Assert.Equal("Köln", Loaded.GetKeyValue("New", "city"))
         Assert.Null(Loaded.GetSection("New").GetKey("gone"))
     End Sub
 
@@ -91,6 +109,10 @@ Public Class IniTests
         Assert.Equal("green", Reader.Contents("Colour"))
         Writer.Remove("Colour")
         Assert.Throws(Of IO.IOException)(Function() Reader.Contents("Colour"))
+        For Round As Integer = 1 To 2100
+            Writer.Assign("Colour", "shade " & Round)
+        Next
+        Assert.Equal("shade 2100", Reader.Contents("Colour"))
     End Sub
 
     <Fact>

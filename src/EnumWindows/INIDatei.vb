@@ -47,7 +47,7 @@ Namespace EnumWindows
         If UseUniCode = False Then
             Result = GetPrivateProfileSectionStringA(Sektion, Buffer, nSize, lpFileName)
         Else
-            Result = GetPrivateProfileSectionStringW(Sektion, Buffer, nSize, lpFileName)
+            Result = GetPrivateProfileSectionStringW(Sektion, Buffer, nSize \ 2, lpFileName)
         End If
 
         If Result > 0 Then
@@ -839,7 +839,7 @@ Namespace EnumWindows
                 Dim X As System.Text.Encoding = New System.Text.UnicodeEncoding(False, True, True)
                 Dim tbx() As Byte = System.IO.File.ReadAllBytes(uINIPath)
                 If tbx(0) <> &HFF Or tbx(1) <> &HFE Then
-                    Dim tB() As Byte = X.GetBytes(System.IO.File.ReadAllText(uINIPath))
+                    Dim tB() As Byte = X.GetBytes(System.IO.File.ReadAllText(uINIPath, System.Text.Encoding.Default))
                     Dim tC(-1) As Byte
                     Array.Resize(tC, tB.Length + 2)
                     tC(0) = &HFF
@@ -1228,7 +1228,7 @@ Namespace EnumWindows
             WaitForLock(sFileName)
             GetPrivateProfileSectionNames(buf, 32768, sFileName)
             RemoveLockFile(sFileName)
-            sAns = System.Text.Encoding.ASCII.GetString(buf)
+            sAns = System.Text.Encoding.Default.GetString(buf)
             sectionArr = sAns.Trim(Chr(0)).Split(Chr(0))
             Err.Clear()
             If sectionArr.Length > 0 Then
@@ -1338,7 +1338,7 @@ Namespace EnumWindows
                 If IniFileCache.DoForceUniCode = True Then
                     resultARR = System.Text.Encoding.Unicode.GetString(buf).Trim(Chr(0)).Split(Chr(0))
                 Else
-                    resultARR = System.Text.Encoding.ASCII.GetString(buf).Trim(Chr(0)).Split(Chr(0))
+                    resultARR = System.Text.Encoding.Default.GetString(buf).Trim(Chr(0)).Split(Chr(0))
                 End If
 
                 If resultARR.Length = 1 Then
@@ -1743,7 +1743,7 @@ Namespace EnumWindows
                     If System.IO.File.Exists(sFileName) = True Then
                         Err.Clear()
                         LastFileName = sFileName
-                        Return New System.IO.StreamReader(sFileName, System.Text.Encoding.ASCII)
+                        Return New System.IO.StreamReader(sFileName, System.Text.Encoding.Default)
                     Else
                         Err.Clear()
                         LastFileName = ""
@@ -2082,7 +2082,7 @@ Namespace EnumWindows
                                 X = Nothing
                             End If
                             Err.Clear()
-                            X = New System.IO.StreamReader(sFileName, System.Text.Encoding.ASCII)
+                            X = New System.IO.StreamReader(sFileName, System.Text.Encoding.Default)
                             If Not (X Is Nothing Or Err.Number <> 0) Then
                                 Exit For
                             End If
@@ -2255,7 +2255,7 @@ Namespace EnumWindows
                                         X = Nothing
                                     End If
                                     Err.Clear()
-                                    X = New System.IO.StreamWriter(tPfadFileCopy, False, System.Text.Encoding.ASCII)
+                                    X = New System.IO.StreamWriter(tPfadFileCopy, False, System.Text.Encoding.Default)
                                     If Not (X Is Nothing Or Err.Number <> 0) Then
                                         Exit For
                                     End If
@@ -2621,7 +2621,7 @@ Namespace EnumWindows
             If Not section Is Nothing Then
                 Dim key As IniSection.IniKey = Nothing
                 If Not lastKey Is Nothing Then
-                    If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) Then
+                    If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) And section.GetKey(sKey) Is lastKey Then
                         key = lastKey
                     Else
                         key = section.GetKey(sKey)
@@ -2662,7 +2662,7 @@ Namespace EnumWindows
             If Not section Is Nothing Then
                 Dim key As IniSection.IniKey = Nothing
                 If Not lastKey Is Nothing Then
-                    If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) Then
+                    If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) And section.GetKey(sKey) Is lastKey Then
                         key = lastKey
                     Else
                         key = section.AddKey(sKey)
@@ -2761,6 +2761,7 @@ Namespace EnumWindows
             Dim section As IniSection = GetSection(sSection)
             If Not section Is Nothing Then
                 DataChanged = True
+                ClearCaches()
                 Err.Clear()
                 Return section.RemoveKey(sKey)
             End If
@@ -2988,7 +2989,7 @@ Namespace EnumWindows
 
         <StructLayout(LayoutKind.Sequential)> Friend Structure SECURITY_ATTRIBUTES
             Friend nLength As Int32
-            Friend lpSecurityDescriptor As Int32
+            Friend lpSecurityDescriptor As IntPtr
             Friend bInheritHandle As Int32
         End Structure
 
@@ -3128,9 +3129,9 @@ Namespace EnumWindows
             End If
 
             '
-            ' Add a NULL DACL to the security descriptor.
+            ' Leave the DACL out, so the mutex gets the default DACL of this user's token.
             '
-            dwErr = ApiHelper.SetSecurityDescriptorDacl(sd, 1, IntPtr.Zero, 0)
+            dwErr = ApiHelper.SetSecurityDescriptorDacl(sd, 0, IntPtr.Zero, 0)
 
             If dwErr = 0 Then
                 Throw New System.Exception("SetSecurityDescriptorDacl failed: " & ApiHelper.GetWin32ErrorMessage(Marshal.GetLastWin32Error))
@@ -3142,8 +3143,10 @@ Namespace EnumWindows
             Dim sa As New ApiHelper.SECURITY_ATTRIBUTES
             sa.nLength = Marshal.SizeOf(sa)
             sa.bInheritHandle = 0
-            sa.lpSecurityDescriptor = ApiHelper.VarPtr(sd)
+            Dim gch As GCHandle = GCHandle.Alloc(sd, GCHandleType.Pinned)
+            sa.lpSecurityDescriptor = gch.AddrOfPinnedObject()
             mMutex = ApiHelper.CreateMutex(sa, 0, mName)
+            gch.Free()
             If mMutex = 0 Then
                 Throw New System.Exception("CreateMutex failed: " & Marshal.GetLastWin32Error().ToString())
             End If
@@ -3174,7 +3177,7 @@ Namespace EnumWindows
                 If ApiHelper.ReleaseMutex(mMutex) = 0 Then
                     Throw New System.Exception("ReleaseMutex failed: " & Marshal.GetLastWin32Error().ToString())
                 End If
-                mMutex = 0
+                ' The handle is kept, so Close still closes it.
             End If
         End Sub
         Private Sub Dispose(ByVal lcDisposing As Boolean)
@@ -3281,9 +3284,9 @@ Namespace EnumWindows
                 End If
 
                 '
-                ' Add a NULL DACL to the security descriptor.
+                ' Leave the DACL out, so the mapping gets the default DACL of this user's token.
                 '
-                dwErr = ApiHelper.SetSecurityDescriptorDacl(sd, 1, IntPtr.Zero, 0)
+                dwErr = ApiHelper.SetSecurityDescriptorDacl(sd, 0, IntPtr.Zero, 0)
 
                 If dwErr = 0 Then
                     Throw New System.Exception("SetSecurityDescriptorDacl failed: " & ApiHelper.GetWin32ErrorMessage(Marshal.GetLastWin32Error))
@@ -3295,9 +3298,11 @@ Namespace EnumWindows
                 Dim sa As New ApiHelper.SECURITY_ATTRIBUTES
                 sa.nLength = Marshal.SizeOf(sa)
                 sa.bInheritHandle = 0
-                sa.lpSecurityDescriptor = ApiHelper.VarPtr(sd)
+                Dim gch As GCHandle = GCHandle.Alloc(sd, GCHandleType.Pinned)
+                sa.lpSecurityDescriptor = gch.AddrOfPinnedObject()
                 ptr2 = New IntPtr(-1)
                 hnd = ApiHelper.CreateFileMapping(ptr2, sa, ApiHelper.PAGE_READWRITE, 0, ms.Length + 4, mapName)
+                gch.Free()
 
                 If hnd = 0 Then
                     Throw New System.IO.IOException("CreateFileMapping failed: " & ApiHelper.GetWin32ErrorMessage(Marshal.GetLastWin32Error))
@@ -3332,6 +3337,8 @@ Namespace EnumWindows
                 Loop While len = buffer.Length
             Catch exc As Exception
                 Dim dts As String = exc.Message
+                ' The caller must learn that nothing was stored.
+                Throw
             Finally
                 If Not ptr3.Equals(IntPtr.Zero) Then
                     ApiHelper.UnmapViewOfFile(ptr3)
@@ -3487,6 +3494,7 @@ Namespace EnumWindows
 
         Public Sub Dispose() Implements IDisposable.Dispose
             GC.SuppressFinalize(Me)
+            Dispose(True)
         End Sub
 
         Private Sub Dispose(ByVal lcDisposing As Boolean)

@@ -105,7 +105,8 @@ Namespace GalveVo
             If UseUniCode = False Then
                 Returnvalue = GetPrivateProfileSectionStringA(Sektion, Buffer, nSize, lpFileName)
             Else
-                Returnvalue = GetPrivateProfileSectionStringW(Sektion, Buffer, nSize, lpFileName)
+                ' The wide function counts characters of two bytes each.
+                Returnvalue = GetPrivateProfileSectionStringW(Sektion, Buffer, nSize \ 2, lpFileName)
             End If
 
             If Returnvalue > 0 Then
@@ -961,9 +962,9 @@ Namespace GalveVo
 
             If ByteArray(0) <> &HFF Or ByteArray(1) <> &HFE Then
 
-                ' ReadAllText without an encoding decodes as UTF-8 unless a byte order mark says
-                ' otherwise.
-                Dim SaveData() As Byte = UNIC.GetBytes(System.IO.File.ReadAllText(uINIPath))
+                ' The file was written by the ANSI profile functions, so it is decoded with the
+                ' system's default code page unless a byte order mark says otherwise.
+                Dim SaveData() As Byte = UNIC.GetBytes(System.IO.File.ReadAllText(uINIPath, System.Text.Encoding.Default))
                 Dim ByteArray2() As Byte = New Byte() {}
                 ' Two mark bytes plus the text. Example: '[A]' is 6 bytes of UTF-16, so 8 bytes
                 ' are written.
@@ -1413,9 +1414,8 @@ Namespace GalveVo
                 GetPrivateProfileSectionNames(Buffer, Maxsize, sFileName)
                 RemoveLockFile(sFileName)
 
-                ' Encoding.ASCII turns every byte above 127 into '?', so non-ASCII section names
-                ' come back with '?'.
-                Dim Gesamtstring As String = Encoding.ASCII.GetString(Buffer)
+                ' The ANSI function fills the buffer in the system's default code page.
+                Dim Gesamtstring As String = Encoding.Default.GetString(Buffer)
                 ' Trimming nulls first drops the unused tail; the nulls between names then split
                 ' the list. Example: 'A\0B\0\0…' gives {'A', 'B'}.
                 Gesamtliste = Gesamtstring.Trim(Chr(0)).Split(Chr(0))
@@ -1545,7 +1545,7 @@ Namespace GalveVo
                         Dim Gesamtstring As String = Encoding.Unicode.GetString(Buffer)
                         KeyList = Gesamtstring.Trim(Chr(0)).Split(Chr(0))
                     Else
-                        Dim Gesamtstring As String = Encoding.ASCII.GetString(Buffer)
+                        Dim Gesamtstring As String = Encoding.Default.GetString(Buffer)
                         KeyList = Gesamtstring.Trim(Chr(0)).Split(Chr(0))
                     End If
 
@@ -2035,8 +2035,9 @@ Namespace GalveVo
             End Sub
 
             ''' <summary>
-            ''' Opens the file as a new ASCII reader, which the caller must close. An empty name
-            ''' means LastFileName. A missing file gives Nothing and clears LastFileName.
+            ''' Opens the file as a new reader in the default code page, which the caller must
+            ''' close. An empty name means LastFileName. A missing file gives Nothing and clears
+            ''' LastFileName.
             ''' </summary>
             Public ReadOnly Property IniStream(ByVal sFileName As String) As System.IO.StreamReader
                 Get
@@ -2047,7 +2048,7 @@ Namespace GalveVo
                         If System.IO.File.Exists(sFileName) Then
                             Err.Clear()
                             LastFileName = sFileName
-                            Return New System.IO.StreamReader(sFileName, System.Text.Encoding.ASCII)
+                            Return New System.IO.StreamReader(sFileName, System.Text.Encoding.Default)
                         Else
                             Err.Clear()
                             LastFileName = ""
@@ -2466,10 +2467,10 @@ Namespace GalveVo
                                     End If
 
                                     Err.Clear()
-                                    ' Read as ASCII, so bytes above 127 become '?'. A file
-                                    ' starting with a byte order mark is decoded by that mark
+                                    ' Read in the system's default code page, as Save writes it. A
+                                    ' file starting with a byte order mark is decoded by that mark
                                     ' instead.
-                                    sFileStream = New System.IO.StreamReader(sFileName, System.Text.Encoding.ASCII)
+                                    sFileStream = New System.IO.StreamReader(sFileName, System.Text.Encoding.Default)
                                     If sFileStream Is Nothing = False Then
                                         If Err.Number = 0 Then
                                             Exit Do
@@ -2694,11 +2695,11 @@ Namespace GalveVo
                                         End If
 
                                         Err.Clear()
-                                        ' Written as ASCII without a byte order mark. Characters
-                                        ' outside ASCII are stored as '?', and a file converted by
-                                        ' Convert2UniCode is stored as ASCII again after this
-                                        ' save.
-                                        sw = New System.IO.StreamWriter(TempFile, False, System.Text.Encoding.ASCII)
+                                        ' Written in the system's default code page, as the ANSI
+                                        ' profile functions read it, so a file converted by
+                                        ' Convert2UniCode is stored in that code page again after
+                                        ' this save.
+                                        sw = New System.IO.StreamWriter(TempFile, False, System.Text.Encoding.Default)
                                         If sw Is Nothing = False Then
                                             If Err.Number = 0 Then
                                                 Exit Do
@@ -3171,7 +3172,7 @@ Namespace GalveVo
                     Dim k As IniFile.IniSection.IniKey = Nothing
 
                     If lastKey IsNot Nothing Then
-                        If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) Then
+                        If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) And s.GetKey(sKey) Is lastKey Then
                             k = lastKey
                         Else
                             k = s.GetKey(sKey)
@@ -3222,7 +3223,7 @@ Namespace GalveVo
                     Dim k As IniFile.IniSection.IniKey = Nothing
 
                     If lastKey IsNot Nothing Then
-                        If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) Then
+                        If LCase(Trim(lastKey.Name)) = LCase(Trim(sKey)) And s.GetKey(sKey) Is lastKey Then
                             k = lastKey
                         Else
                             k = s.AddKey(sKey)
@@ -3344,6 +3345,7 @@ Namespace GalveVo
 
                 If s IsNot Nothing Then
                     DataChanged = True
+                    Me.ClearCaches()
                     Err.Clear()
                     Return s.RemoveKey(sKey)
                 End If
@@ -3576,7 +3578,7 @@ Namespace GalveVo
         Friend Class ApiHelper
             Friend Structure SECURITY_ATTRIBUTES
                 Friend nLength As Integer
-                Friend lpSecurityDescriptor As Integer
+                Friend lpSecurityDescriptor As IntPtr
                 Friend bInheritHandle As Integer
             End Structure
 
@@ -3777,7 +3779,8 @@ Namespace GalveVo
                         ApiHelper.GetWin32ErrorMessage(System.Runtime.InteropServices.Marshal.GetLastWin32Error()))
                 End If
 
-                rtn = ApiHelper.SetSecurityDescriptorDacl(fSD, 1, _
+                ' No DACL is set, so the mutex gets the default DACL of this user's token.
+                rtn = ApiHelper.SetSecurityDescriptorDacl(fSD, 0, _
                     New System.IntPtr(0), 0)
 
                 If rtn = 0 Then
@@ -3788,11 +3791,14 @@ Namespace GalveVo
                 Dim sa As New ApiHelper.SECURITY_ATTRIBUTES()
                 sa.nLength = System.Runtime.InteropServices.Marshal.SizeOf(sa)
                 sa.bInheritHandle = 0
-                sa.lpSecurityDescriptor = ApiHelper.VarPtr(fSD)
+                ' The descriptor stays pinned until CreateMutex has read it.
+                Dim gch As GCHandle = GCHandle.Alloc(fSD, GCHandleType.Pinned)
+                sa.lpSecurityDescriptor = gch.AddrOfPinnedObject()
 
                 ' 0 means the mutex is not owned when created; ownership comes from
                 ' WaitForSingleObject in Wait.
                 mMutex = ApiHelper.CreateMutex(sa, 0, mName)
+                gch.Free()
                 If mMutex = 0 Then
                     Throw New Exception("CreateMutex failed: " & Runtime.InteropServices.Marshal.GetLastWin32Error().ToString())
                 End If
@@ -3824,8 +3830,7 @@ Namespace GalveVo
                     If ApiHelper.ReleaseMutex(mMutex) = 0 Then
                         Throw New Exception("ReleaseMutex failed: " & Runtime.InteropServices.Marshal.GetLastWin32Error().ToString())
                     End If
-
-                    mMutex = 0
+                    ' The handle is kept, so Close still closes it.
                 End If
             End Sub
 
@@ -3953,10 +3958,9 @@ Namespace GalveVo
                               ApiHelper.GetWin32ErrorMessage(System.Runtime.InteropServices.Marshal.GetLastWin32Error()))
                         End If
 
-                        ' A DACL that is present but is a null pointer puts no access limit on the
-                        ' object. Processes running under other accounts can then open the
-                        ' mapping.
-                        lcRetVal = ApiHelper.SetSecurityDescriptorDacl(fSD, 1, _
+                        ' No DACL is set, so the mapping gets the default DACL of this user's
+                        ' token and processes under other accounts cannot open it.
+                        lcRetVal = ApiHelper.SetSecurityDescriptorDacl(fSD, 0, _
                             New System.IntPtr(0), 0)
 
                         If lcRetVal = 0 Then
@@ -3969,11 +3973,13 @@ Namespace GalveVo
                         Dim sa As New ApiHelper.SECURITY_ATTRIBUTES()
                         sa.nLength = System.Runtime.InteropServices.Marshal.SizeOf(sa)
                         sa.bInheritHandle = 0
-                        sa.lpSecurityDescriptor = ApiHelper.VarPtr(fSD)
+                        Dim gch As GCHandle = GCHandle.Alloc(fSD, GCHandleType.Pinned)
+                        sa.lpSecurityDescriptor = gch.AddrOfPinnedObject()
 
                         ' gemeinsamen Speicher erzeugen
                         nSharedMem = ApiHelper.CreateFileMapping(New IntPtr(-1), _
                             sa, ApiHelper.PAGE_READWRITE, 0, CType(oM.Length + 4, Integer), strMapName)
+                        gch.Free()
 
                         If nSharedMem = 0 Then
                             Throw New System.IO.IOException("CreateFileMapping failed: " & _
@@ -4013,6 +4019,8 @@ Namespace GalveVo
 
                     Catch ex As Exception
                         Dim x As String = ex.Message
+                        ' The caller must learn that nothing was stored.
+                        Throw
                     Finally
                         If Not Object.Equals(nMemPtr, IntPtr.Zero) Then
                             ApiHelper.UnmapViewOfFile(nMemPtr)
@@ -4093,7 +4101,7 @@ Namespace GalveVo
                             ApiHelper.GetWin32ErrorMessage(Runtime.InteropServices.Marshal.GetLastWin32Error()))
                     End If
                     Try
-                        nMemPtr = ApiHelper.MapViewOfFile(nSharedMem, Win32FileMapAccess.FILE_MAP_READ, 0, 0, nMemLength)
+                        nMemPtr = ApiHelper.MapViewOfFile(nSharedMem, Win32FileMapAccess.FILE_MAP_READ, 0, 0, nMemLength + 4)
 
                         If Object.Equals(nMemPtr, IntPtr.Zero) Then
                             Dim nError As Integer = Runtime.InteropServices.Marshal.GetLastWin32Error()
@@ -4158,6 +4166,7 @@ Namespace GalveVo
 
             Public Sub Dispose() Implements IDisposable.Dispose
                 GC.SuppressFinalize(Me)
+                Dispose(True)
             End Sub
 
             Private Sub Dispose(ByVal lcDisposing As Boolean)
