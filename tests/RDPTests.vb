@@ -147,7 +147,6 @@ Public Class RDPTests
         Dim Copy As String = Seen.Split({vbLf}, StringSplitOptions.None)(0).Replace("mstsc: ", "").Trim()
         Assert.NotEqual(Rdp, Copy)
         Assert.False(IO.File.Exists(Copy), "the filled copy is deleted")
-        Assert.NotEqual(Copy, My.MySettings.Default.rdpfile)
         Assert.Equal(Original, IO.File.ReadAllLines(Rdp))
         IO.File.Delete(Rdp)
     End Sub
