@@ -634,6 +634,20 @@ int ReleaseMutex(int h)
     return 1;
 }
 
+/* A handle to an open mapping file; the creator's handle removes the file when it is closed. */
+static int mapping_handle(int fd, int creator, const char *path)
+{
+    pthread_mutex_lock(&table_lock);
+    int i = new_handle();
+    if (i < 0) { pthread_mutex_unlock(&table_lock); close(fd); return 0; }
+    handles[i].kind = 2;
+    handles[i].fd = fd;
+    handles[i].creator = creator;
+    snprintf(handles[i].path, sizeof handles[i].path, "%s", path);
+    pthread_mutex_unlock(&table_lock);
+    return HANDLE_BASE + i;
+}
+
 int CreateFileMappingA(intptr_t file, void *attributes, int protect, int size_high, int size_low, const char *name)
 {
     (void)file; (void)attributes; (void)protect;
@@ -644,15 +658,7 @@ int CreateFileMappingA(intptr_t file, void *attributes, int protect, int size_hi
     off_t size = ((off_t)(unsigned)size_high << 32) | (unsigned)size_low;
     struct stat st;
     if (fstat(fd, &st) == 0 && st.st_size < size && ftruncate(fd, size) != 0) { close(fd); return 0; }
-    pthread_mutex_lock(&table_lock);
-    int i = new_handle();
-    if (i < 0) { pthread_mutex_unlock(&table_lock); close(fd); return 0; }
-    handles[i].kind = 2;
-    handles[i].fd = fd;
-    handles[i].creator = 1;
-    snprintf(handles[i].path, sizeof handles[i].path, "%s", path);
-    pthread_mutex_unlock(&table_lock);
-    return HANDLE_BASE + i;
+    return mapping_handle(fd, 1, path);
 }
 
 int OpenFileMappingA(int access, int inherit, const char *name)
@@ -662,15 +668,7 @@ int OpenFileMappingA(int access, int inherit, const char *name)
     object_path(path, sizeof path, "mapping", name);
     int fd = open(path, (access & FILE_MAP_WRITE) ? O_RDWR : O_RDONLY);
     if (fd < 0) { errno = 2; return 0; }
-    pthread_mutex_lock(&table_lock);
-    int i = new_handle();
-    if (i < 0) { pthread_mutex_unlock(&table_lock); close(fd); return 0; }
-    handles[i].kind = 2;
-    handles[i].fd = fd;
-    handles[i].creator = 0;
-    snprintf(handles[i].path, sizeof handles[i].path, "%s", path);
-    pthread_mutex_unlock(&table_lock);
-    return HANDLE_BASE + i;
+    return mapping_handle(fd, 0, path);
 }
 
 /* Views are placed in the low 2 GB: the callers keep their addresses in 32-bit numbers. */
