@@ -15,15 +15,7 @@ Public Class RDPTests
         Return Path
     End Function
 
-    Private Shared Function OpenWindow(ByVal Match As Func(Of Form, Boolean)) As Form
-        Dim Watch = Stopwatch.StartNew()
-        Do While Watch.ElapsedMilliseconds < 10000
-            Dim Found As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso Match(f))
-            If Found IsNot Nothing Then Return Found
-            Threading.Thread.Sleep(100)
-        Loop
-        Throw New TimeoutException("the window was not shown")
-    End Function
+
 
     ''' <summary>
     ''' From another thread: types FileName into the save dialog, presses Save and confirms
@@ -32,13 +24,13 @@ Public Class RDPTests
     Private Shared Sub AnswerSaveDialog(ByVal FileName As String)
         Dim Replacing As Boolean = IO.File.Exists(FileName)
         Dim Answer As New Threading.Thread(Sub()
-                                               Dim Dialog As Form = OpenWindow(Function(f) f.Text = "Save Remote Desktop File as")
+                                               Dim Dialog As Form = UI.WaitForForm(Function(f) f.Text = "Save Remote Desktop File as")
                                                Dialog.BeginInvoke(New Action(Sub()
                                                                                  Dialog.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = FileName
                                                                                  UI.FindButton(Dialog, "Save").PerformClick()
                                                                              End Sub))
                                                If Not Replacing Then Return
-                                               Dim Prompt As Form = OpenWindow(Function(f) f.GetType().Name = "MessageBoxForm")
+                                               Dim Prompt As Form = UI.WaitForForm(Function(f) f.GetType().Name = "MessageBoxForm")
                                                Prompt.BeginInvoke(New Action(Sub() UI.FindButton(Prompt, "OK").PerformClick()))
                                            End Sub)
         Answer.IsBackground = True

@@ -31,14 +31,21 @@ Module UI
     ''' Waits until an open form of type T is shown and returns it.
     ''' </summary>
     Public Function WaitForForm(Of T As Form)(Optional ByVal TimeoutMs As Integer = 20000) As T
+        Return DirectCast(WaitForForm(Function(f) TypeOf f Is T, TimeoutMs), T)
+    End Function
+
+    ''' <summary>
+    ''' Waits until a shown open form matches and returns it.
+    ''' </summary>
+    Public Function WaitForForm(ByVal Match As Func(Of Form, Boolean), Optional ByVal TimeoutMs As Integer = 20000) As Form
         Dim Watch = Stopwatch.StartNew()
         Do While Watch.ElapsedMilliseconds < TimeoutMs
             For Each Open As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If TypeOf Open Is T AndAlso Open.Visible Then Return DirectCast(Open, T)
+                If Open.Visible AndAlso Match(Open) Then Return Open
             Next
             Threading.Thread.Sleep(100)
         Loop
-        Throw New TimeoutException("no " & GetType(T).Name & " was shown")
+        Throw New TimeoutException("the form was not shown")
     End Function
 
     Public Function FindButton(ByVal Owner As Control, ByVal Text As String) As Button
