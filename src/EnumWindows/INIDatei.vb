@@ -312,7 +312,6 @@ Namespace EnumWindows
                 End With
             End If
         Catch ex As Exception
-            Dim dts As String = ex.Message
             Err.Clear()
         End Try
     End Sub
@@ -350,7 +349,6 @@ Namespace EnumWindows
             End With
             Return tStr
         Catch ex As Exception
-            Dim dts As String = ex.Message
             Err.Clear()
             Return ""
         End Try
@@ -429,7 +427,6 @@ Namespace EnumWindows
                 End If
             End If
         Catch ex As Exception
-            Dim dts As String = ex.Message
         End Try
     End Sub
     Public Function FullIniFile() As String
@@ -571,7 +568,6 @@ Namespace EnumWindows
 
         Dim res As Integer = 0
 
-        Dim MW As Integer = 0
         Dim Test As String = Space(BufferSize)
         Dim tempAbsIn As String = "" ' Temp-Rückgabewert über Variant, um Fehlerdialog zu verhindern
         Dim RRR As Boolean = False
@@ -1574,7 +1570,6 @@ Namespace EnumWindows
                             FlushObject2DiskTHREAD()
                             Exit For
                         Catch ex As Exception
-                            Dim dts As String = ex.Message
                             System.Threading.Thread.Sleep(99)
                         End Try
                     End If
@@ -1582,7 +1577,6 @@ Namespace EnumWindows
             End If
             Return LastIniFileObject
         Catch ex As Exception
-            Dim dts As String = ex.Message
             Return Nothing
         End Try
     End Function
@@ -1599,7 +1593,6 @@ Namespace EnumWindows
                     tRR = True
                 End If
             Catch ex As Exception
-                Dim dts As String = ex.Message
             End Try
             If tRR = True Then
                 For tCounter = 1 To 50
@@ -1607,7 +1600,6 @@ Namespace EnumWindows
                         toldwert = Flush_Object2Disk()
                     Catch ex As Exception
                         toldwert = False
-                        Dim dts As String = ex.Message
                     End Try
                     If (toldwert = True) Then
                         Exit For
@@ -1616,7 +1608,6 @@ Namespace EnumWindows
                 Next
             End If
         Catch ex As Exception
-            Dim dts As String = ex.Message
         End Try
     End Sub
     Private Function Flush_Object2Disk() As Boolean
@@ -1632,7 +1623,6 @@ Namespace EnumWindows
             FlushObject2Disk_Lock = True
             If DataChanged = True Then
                 Dim tSTRX As String = ""
-                Dim tSECX As Integer = 0
                 If UseObjectCache = True Then
                     If Not LastIniFileObject Is Nothing Then
                         If Pfad <> "" Then
@@ -1664,7 +1654,6 @@ Namespace EnumWindows
                                     End If
                                     LastIniFileObject.Save(Pfad)
                                 Catch ex As Exception
-                                    Dim dts As String = ex.Message
                                     RRR = False
                                 End Try
                             End If
@@ -2168,8 +2157,7 @@ Namespace EnumWindows
                 End If
             Catch ex As Exception
                 PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\Solar\restart", True, True) = "1"
-                Dim dtsX84 As String = ex.Message
-                PlainHelperThreadSafe.WriteEventLog4Solar("loadold: " & dtsX84, 324)
+                PlainHelperThreadSafe.WriteEventLog4Solar("loadold: " & ex.Message, 324)
             End Try
             Err.Clear()
             Return HasData
@@ -2188,14 +2176,12 @@ Namespace EnumWindows
                     Try
                         SaveTHREAD(sFileName)
                     Catch ex As Exception
-                        Dim dts As String = ex.Message
                     End Try
                 End If
             End If
         End Sub
         Public Sub SaveTHREAD(Optional ByVal sFileName As String = "")
             On Error Resume Next
-            Dim ST1 As String = ""
             If SaveLock = True Then Exit Sub
             SaveLock = True
             Dim iSaveTry As Integer = 0
@@ -2233,7 +2219,6 @@ Namespace EnumWindows
             If (Sections.Count > 0 And FileLoaded = True And DataChanged = True) Then
                 If Err.Number = 0 Then
                     SetKeyValue("Selravio", "LastSecond", PlainHelper.SecondsFromMidnight)
-                    Dim tPfadFile As String = ""
                     'Save the file to a temp file and then copy it.
                     If sFileName = "" Then sFileName = LastFileName
                     Dim SEL As Integer = 0
@@ -2321,8 +2306,7 @@ Namespace EnumWindows
                                 End If
                             End If
                         Catch ex As Exception
-                            Dim dtsX As String = ex.Message
-                            PlainHelperThreadSafe.WriteEventLog4Solar("Write exception" & dtsX, 1000)
+                            PlainHelperThreadSafe.WriteEventLog4Solar("Write exception" & ex.Message, 1000)
                             CleanupFolder(tPfadFileCopy)
                             If System.IO.File.Exists(tPfadFileCopy) = True Then
                                 System.IO.File.Delete(tPfadFileCopy)
@@ -2345,7 +2329,6 @@ Namespace EnumWindows
             Dim loopI As Integer = 0
             Dim Ext As String = ""
             Dim loopI2 As Integer = 0
-            Dim tzezz As String = ""
             Dim filename As Long = 0
 
             If tPfadFileCopy = "" Then Exit Sub
@@ -2715,7 +2698,6 @@ Namespace EnumWindows
                 If Trim(Replace(tsFileName, " ", "")) = "" Then
                     tsFileName = LastFileName
                 End If
-                Dim RET As String = ""
                 If Memcache Is Nothing Or Trim(tsFileName) = "" Then
                 Else
                     rec = Memcache.Contents(Trim(LCase(tsFileName)) & "@=@" & LCase(sSection) & "@=@" & LCase(sKey))
@@ -3336,7 +3318,6 @@ Namespace EnumWindows
                     End If
                 Loop While len = buffer.Length
             Catch exc As Exception
-                Dim dts As String = exc.Message
                 ' The caller must learn that nothing was stored.
                 Throw
             Finally

@@ -58,7 +58,6 @@ Public Class Activator
 #Region " WorkerThread "
     Public Sub WorkerThread()
         On Error Resume Next
-        Dim LastTitle As Integer = 0
         ' With no PID set, the loop never starts.
         If Me._pid = 0 Then
             If PlainHelper.Title2Bring2Front <> "" Then

@@ -220,8 +220,6 @@ Public Class Editor
         Dim NodeCI As EnumWindows.TreeNodeEx = Nothing
         Dim NodePA As EnumWindows.TreeNodeEx = Nothing
         Dim NodePS As EnumWindows.TreeNodeEx = Nothing
-        Dim NodeCP As EnumWindows.TreeNodeEx = Nothing
-        Dim NodeApp As EnumWindows.TreeNodeEx = Nothing
 
         Dim Item As New EnumWindows.SelravioWindows.ItemID
 
@@ -229,7 +227,6 @@ Public Class Editor
         Dim CountItem As Integer = 0
 
         Dim ItemName As String = ""
-        Dim ItemDescription As String = ""
 
         TreeViewEx1.BeginUpdate()
         TreeViewEx1.Enabled = False

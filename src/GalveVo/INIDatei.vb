@@ -394,7 +394,6 @@ Namespace GalveVo
                     INICache = Nothing
                 End If
             Catch ex As Exception
-                Dim x As String = ex.Message
                 Err.Clear()
             End Try
         End Sub
@@ -441,7 +440,6 @@ Namespace GalveVo
                 INICache = Nothing
 
             Catch ex As Exception
-                Dim x As String = ex.Message
                 GetFromMemCache = ""
                 Err.Clear()
             End Try
@@ -524,7 +522,6 @@ Namespace GalveVo
                 End If
 
             Catch ex As Exception
-                Dim x As String = ex.Message
             End Try
 
         End Sub
@@ -1801,7 +1798,6 @@ Namespace GalveVo
                                 FlushObject2DiskTHREAD()
                                 Exit Do
                             Catch ex As Exception
-                                Dim x As String = ex.Message
                                 Thread.Sleep(99)
                             End Try
                         End If
@@ -1811,7 +1807,6 @@ Namespace GalveVo
 
                 FlushObject2Disk = Me.LastIniFileObject
             Catch ex As Exception
-                Dim x As String = ex.Message
                 FlushObject2Disk = Nothing
             End Try
         End Function
@@ -1822,7 +1817,6 @@ Namespace GalveVo
         ''' </summary>
         Private Sub FlushObject2DiskTHREAD()
             Dim Counter As Integer = 0
-            Dim LastContent As String = ""
 
             Try
                 Dim bFlush As Boolean = False
@@ -1835,7 +1829,6 @@ Namespace GalveVo
                         FlushIniFile = True
                     End If
                 Catch ex As Exception
-                    Dim x As String = ex.Message
                 End Try
 
                 If Not FlushIniFile Then Exit Sub
@@ -1846,7 +1839,6 @@ Namespace GalveVo
                         bFlush = Flush_Object2Disk()
                     Catch ex As Exception
                         bFlush = False
-                        Dim x As String = ex.Message
                     End Try
                     If bFlush Then Exit Do
                     Thread.Sleep(19)
@@ -1854,7 +1846,6 @@ Namespace GalveVo
                 Loop Until Counter > 50
 
             Catch ex As Exception
-                Dim x As String = ex.Message
             End Try
 
         End Sub
@@ -1917,7 +1908,6 @@ Namespace GalveVo
                                         LastIniFileObject.Save(Pfad)
 
                                     Catch ex As Exception
-                                        Dim x As String = ex.Message
                                         Flush_Object2Disk = False
                                     End Try
                                 End If
@@ -2259,7 +2249,6 @@ Namespace GalveVo
 
                 '  Lauf- und Referenzvariablendeklarationen
                 Dim Speichervariable As String = ""
-                Dim ThreadId As Integer = Threading.Thread.CurrentThread.ManagedThreadId
                 Dim NewFile As Boolean = False
                 Dim EverythingOK As Boolean = False
                 Dim DoNotUpdateCache As String = ""
@@ -2570,8 +2559,7 @@ Namespace GalveVo
                     ' Any exception sets the registry value to '1', logs event 324 and makes
                     ' LoadOld return False, which Load then retries.
                     PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\Solar\restart", True, True) = "1"
-                    Dim x As String = ex.Message
-                    PlainHelperThreadSafe.WriteEventLog4Solar("loadold: " & x, 324)
+                    PlainHelperThreadSafe.WriteEventLog4Solar("loadold: " & ex.Message, 324)
                 End Try
                 Err.Clear()
                 LoadOld = EverythingOK
@@ -2592,7 +2580,6 @@ Namespace GalveVo
                     Try
                         SaveTHREAD(sFileName)
                     Catch ex As Exception
-                        Dim x As String = ex.Message
                     End Try
 
                 End If
@@ -2604,7 +2591,6 @@ Namespace GalveVo
             ''' </summary>
             Public Sub SaveTHREAD(Optional ByVal sFileName As String = "")
                 On Error Resume Next
-                Dim OrgData As String = ""
 
                 If Not SaveLock Then
                     SaveLock = True
@@ -2662,7 +2648,6 @@ Namespace GalveVo
                         ' in Load and the backup check in LoadOld.
                         SetKeyValue("Selravio", "LastSecond", CStr(PlainHelper.SecondsFromMidnight))
 
-                        Dim TestString As String = ""
 
                         If sFileName = "" Then sFileName = LastFileName
 
@@ -2788,8 +2773,7 @@ Namespace GalveVo
                             Catch ex As Exception
                                 ' On failure the temp file is removed and False is returned, so
                                 ' SaveTHREAD tries again.
-                                Dim x As String = ex.Message
-                                PlainHelperThreadSafe.WriteEventLog4Solar("Write exception" & x, 1000)
+                                PlainHelperThreadSafe.WriteEventLog4Solar("Write exception" & ex.Message, 1000)
                                 CleanupFolder(TempFile)
                                 If System.IO.File.Exists(TempFile) Then
                                     System.IO.File.Delete(TempFile)
@@ -2821,7 +2805,6 @@ Namespace GalveVo
 
                 Dim FoundString As String = ""
                 Dim ChichenCount As Integer = 0
-                Dim ThisFoundChicken As String = ""
                 Dim FilesCount As Long = 0
 
                 If FileInFolder_Local <> "" And FolderCleanUpDone = False Then
@@ -4018,7 +4001,6 @@ Namespace GalveVo
                         Loop While nBytesRead = buffer.Length
 
                     Catch ex As Exception
-                        Dim x As String = ex.Message
                         ' The caller must learn that nothing was stored.
                         Throw
                     Finally

@@ -193,15 +193,6 @@ Public Class RDPPassword
     Private Sub Save_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Save.Click
         'if you press the save button
         On Error Resume Next
-        Dim terminalservers() As String = {}
-        Dim globalDNS As Boolean = False
-        Dim globalPort As Integer = 0
-        Dim connText As String = ""
-        Dim hwtoken As Integer = 0
-        Dim badlogin As Boolean = False
-        Dim globalExternal As Boolean = False
-        Dim results As Boolean = False
-        Dim changepass As Boolean = False
         TextBox1.Enabled = False
         Save.Enabled = False
         ' Trimmed values are written back so the form shows exactly what goes into the file.
