@@ -570,7 +570,7 @@ Namespace EnumWindows
 
         Dim Test As String = Space(BufferSize)
         Dim tempAbsIn As String = "" ' Temp-Rückgabewert über Variant, um Fehlerdialog zu verhindern
-        Dim RRR As Boolean = False
+        Dim EverythingOK As Boolean = False
         Dim v As String = ""
         Dim PfadIST As Boolean = False
 
@@ -601,11 +601,11 @@ Namespace EnumWindows
                                 IniStream = .IniStream
                                 If IniStream Is Nothing Then
                                     v = ""
-                                    RRR = False
+                                    EverythingOK = False
                                     IniStream = Nothing
                                     LastStream = Nothing
                                 Else
-                                    RRR = True
+                                    EverythingOK = True
                                     tempAbsIn = v
                                     LastStream = .IniStream
                                 End If
@@ -625,11 +625,11 @@ Namespace EnumWindows
                         IniStream = .IniStream
                         If IniStream Is Nothing Then
                             v = ""
-                            RRR = False
+                            EverythingOK = False
                             IniStream = Nothing
                             LastStream = Nothing
                         Else
-                            RRR = True
+                            EverythingOK = True
                             tempAbsIn = v
                             tempAbsIn = Replace(tempAbsIn, "@@chr34@@", Chr(34))
                             LastStream = .IniStream
@@ -637,7 +637,7 @@ Namespace EnumWindows
                     End With
                 End If
             End If
-            If RRR = True Then
+            If EverythingOK = True Then
                 If tempAbsIn Is Nothing Then
                     If Trim(Standardwert) <> "" Then
                         tempAbsIn = Standardwert
@@ -661,11 +661,11 @@ Namespace EnumWindows
                             PlainHelper.LesenLock = "true"
                             WaitForLock(Pfad)
                             res = GetPrivateProfileString(Sektion, Schlüssel, Standardwert, Test, BufferSize, Pfad, ForceUnicode)
-                            Dim ttim As Integer = 1
-                            Dim ttimW As Integer = 10
+                            Dim Tries As Integer = 1
+                            Dim MaxTries As Integer = 10
                             If DoNotRetryWhenRead = False Or Err.Number <> 0 Then
                                 If res = 0 Or Err.Number <> 0 Then
-                                    ttim = 1 ' wenn der Rückgabewert 0 ist, dann häufiger Versuchen!
+                                    Tries = 1 ' wenn der Rückgabewert 0 ist, dann häufiger Versuchen!
                                     Do
                                         System.Threading.Thread.Sleep(10)
                                         Err.Clear()
@@ -673,9 +673,9 @@ Namespace EnumWindows
                                         If res > 0 And Err.Number = 0 Or DoNotRetryWhenRead = True Then
                                             Exit Do
                                         End If
-                                        ttim += 1
-                                        If ttim > ttimW Then Exit Do
-                                    Loop Until ttim > ttimW
+                                        Tries += 1
+                                        If Tries > MaxTries Then Exit Do
+                                    Loop Until Tries > MaxTries
                                 End If
                             End If
                             RemoveLockFile(Pfad)
@@ -712,16 +712,16 @@ Namespace EnumWindows
                             Exit Function
                         Else
                             tempAbsIn = ""
-                            RRR = False
+                            EverythingOK = False
                             If LCase(Trim(LastWertLesenPfad)) = LCase(Trim(Pfad)) Then
                                 If LCase(Trim(LastWertLesenValue)) = LCase(Trim(Schlüssel)) Then
                                     If LCase(Trim(LastWertLesenSection)) = LCase(Trim(Sektion)) Then
                                         tempAbsIn = LastWertLesenResult
-                                        RRR = True
+                                        EverythingOK = True
                                     End If
                                 End If
                             End If
-                            If RRR = False Then
+                            If EverythingOK = False Then
                                 WaitForLock(Pfad)
                                 res = GetPrivateProfileString(Sektion, Schlüssel, Standardwert, Test, BufferSize, Pfad, ForceUnicode)
                                 RemoveLockFile(Pfad)
@@ -1612,49 +1612,49 @@ Namespace EnumWindows
     End Sub
     Private Function Flush_Object2Disk() As Boolean
         Dim zwSTR As String = ""
-        Dim RRR As Boolean = True
+        Dim Success As Boolean = True
         If DataChanged = False Then
-            RRR = True
+            Success = True
         End If
         If FlushObject2Disk_Lock = True Then
-            RRR = False
+            Success = False
         End If
         If FlushObject2Disk_Lock = False And DataChanged = True Then
             FlushObject2Disk_Lock = True
             If DataChanged = True Then
-                Dim tSTRX As String = ""
+                Dim BackupPath As String = ""
                 If UseObjectCache = True Then
                     If Not LastIniFileObject Is Nothing Then
                         If Pfad <> "" Then
                             If InStr(Pfad, "\") > 0 And InStr(Pfad, ":") > 0 Then
                                 Try
-                                    tSTRX = Pfad & ".backup"
-                                    If System.IO.File.Exists(tSTRX) = False Then
+                                    BackupPath = Pfad & ".backup"
+                                    If System.IO.File.Exists(BackupPath) = False Then
                                         If System.IO.File.Exists(Pfad) = True Then
                                             Dim fi As New IO.FileInfo(Pfad)
                                             If fi.Length > 0 Then
-                                                If System.IO.File.Exists(tSTRX) = False Then
+                                                If System.IO.File.Exists(BackupPath) = False Then
                                                     zwSTR = System.IO.File.ReadAllText(Pfad)
                                                     If Trim(zwSTR) <> "" Then
-                                                        System.IO.File.WriteAllText(tSTRX, zwSTR)
+                                                        System.IO.File.WriteAllText(BackupPath, zwSTR)
                                                     End If
                                                 End If
                                             End If
                                         End If
                                     Else
                                         Err.Clear()
-                                        Dim fi As New IO.FileInfo(tSTRX)
+                                        Dim fi As New IO.FileInfo(BackupPath)
                                         If fi.Length = 0 And Err.Number = 0 Then
                                             If System.IO.File.Exists(Pfad) = True Then
                                                 If (New System.IO.FileInfo(Pfad)).Length > 0 Then
-                                                    System.IO.File.Copy(Pfad, tSTRX, True)
+                                                    System.IO.File.Copy(Pfad, BackupPath, True)
                                                 End If
                                             End If
                                         End If
                                     End If
                                     LastIniFileObject.Save(Pfad)
                                 Catch ex As Exception
-                                    RRR = False
+                                    Success = False
                                 End Try
                             End If
                         End If
@@ -1663,7 +1663,7 @@ Namespace EnumWindows
             End If
             FlushObject2Disk_Lock = False
         End If
-        Return RRR
+        Return Success
     End Function
 
     Public Class IniFile
@@ -1766,7 +1766,7 @@ Namespace EnumWindows
                     regexSection = New System.Text.RegularExpressions.Regex("^[\s]*\[[\s]*([^\[\s].*[^\s\]])[\s]*\][\s]*$", System.Text.RegularExpressions.RegexOptions.Singleline + System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                     regexKeywert = New System.Text.RegularExpressions.Regex("^\s*([^=]*[^\s])[^=]*=(.*)", System.Text.RegularExpressions.RegexOptions.Singleline + System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                     Dim tSec As String = ""
-                    Dim matchXXX As System.Text.RegularExpressions.Match
+                    Dim reMatch As System.Text.RegularExpressions.Match
                     While .EndOfStream = False
                         DataChanged = False
                         Dim Line As String = Trim(.ReadLine)
@@ -1776,18 +1776,16 @@ Namespace EnumWindows
                         If Line = String.Empty Then Continue While
                         Dim Match As System.Text.RegularExpressions.Match = Nothing
                         If regexString.Match(Line).Success Then
-                            'Kommentaar 1 
                             Match = regexString.Match(Line)
-                            If Debuggging Then Trace.WriteLine(String.Format("Skipping Comment: {0}", Match.Groups(0).Value))
+                            If Debugging Then Trace.WriteLine(String.Format("Skipping Comment: {0}", Match.Groups(0).Value))
                             Continue While
                         ElseIf regexSection.Match(Line).Success Then
-                            'Kommentaar 2
                             Match = regexSection.Match(Line)
-                            If Debuggging Then Trace.WriteLine(String.Format("Adding section [{0}]", Match.Groups(1).Value))
+                            If Debugging Then Trace.WriteLine(String.Format("Adding section [{0}]", Match.Groups(1).Value))
                             tSectionNow = Trim(Match.Groups(1).Value)
                             lastSection = AddSection(tSectionNow)
                         ElseIf Left$(Trim(Line), 1) = "[" And Right$(Trim(Line), 1) = "]" Then
-                            matchXXX = Nothing
+                            reMatch = Nothing
                             tSec = ""
                             tSec = Trim(Line)
                             If tSec <> "" Then
@@ -1798,14 +1796,14 @@ Namespace EnumWindows
                                     tSec = Trim(Left(tSec, Len(tSec) - 1))
                                 End If
                                 If tSec <> "" Then
-                                    If Debuggging Then Trace.WriteLine(String.Format("Adding section [{0}]", tSec))
+                                    If Debugging Then Trace.WriteLine(String.Format("Adding section [{0}]", tSec))
                                     tSectionNow = tSec
                                     lastSection = AddSection(tSec)
                                 End If
                             End If
                         ElseIf regexKeywert.Match(Line).Success AndAlso Not lastSection Is Nothing Then
                             Match = regexKeywert.Match(Line)
-                            If Debuggging Then Trace.WriteLine(String.Format("Adding Key [{0}]=[{1}]", Match.Groups(1).Value, Match.Groups(2).Value))
+                            If Debugging Then Trace.WriteLine(String.Format("Adding Key [{0}]=[{1}]", Match.Groups(1).Value, Match.Groups(2).Value))
                             Dim zwKey As String = Match.Groups(1).Value
                             VWert = Match.Groups(2).Value
                             With lastSection.AddKey(Trim(Match.Groups(1).Value))
@@ -1815,7 +1813,7 @@ Namespace EnumWindows
                             If lastSection Is Nothing Then
                                 Continue While
                             End If
-                            If Debuggging Then Trace.WriteLine(String.Format("Adding Key [{0}]", Line))
+                            If Debugging Then Trace.WriteLine(String.Format("Adding Key [{0}]", Line))
                             With lastSection.AddKey(Line)
                             End With
                         End If
@@ -1849,7 +1847,7 @@ Namespace EnumWindows
         Public Sub Load(ByVal sFileName As String, Optional ByVal bMerge As Boolean = False)
             On Error Resume Next
             Dim i As Integer = 0
-            Dim ug As String = ""
+            Dim LastSecond As String = ""
             Dim loadlast As Boolean = False
             IsLoadingSaving = True
             If sFileName = "" Then sFileName = LastFileName
@@ -1859,9 +1857,9 @@ Namespace EnumWindows
                 End If
                 FileLoaded = LoadOld(sFileName, bMerge, loadlast)
                 If FileLoaded = True Then
-                    ug = ""
-                    ug = GetKeyValue("Selravio", "LastSecond")
-                    If ug <> "" Then
+                    LastSecond = ""
+                    LastSecond = GetKeyValue("Selravio", "LastSecond")
+                    If LastSecond <> "" Then
                         FileLoaded = True
                         LastFileName = sFileName
                         Exit For
@@ -1872,9 +1870,9 @@ Namespace EnumWindows
                     System.Threading.Thread.Sleep(199)
                     FileLoaded = LoadOld(sFileName, bMerge, loadlast)
                     If FileLoaded = True Then
-                        ug = ""
-                        ug = GetKeyValue("Selravio", "LastSecond")
-                        If ug <> "" Then
+                        LastSecond = ""
+                        LastSecond = GetKeyValue("Selravio", "LastSecond")
+                        If LastSecond <> "" Then
                             FileLoaded = True
                             LastFileName = sFileName
                             Exit For
@@ -1907,10 +1905,10 @@ Namespace EnumWindows
                 Dim regexString As New System.Text.RegularExpressions.Regex("^([\s]*#.*)", System.Text.RegularExpressions.RegexOptions.Singleline + System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 Dim regexSection As New System.Text.RegularExpressions.Regex("^[\s]*\[[\s]*([^\[\s].*[^\s\]])[\s]*\][\s]*$", System.Text.RegularExpressions.RegexOptions.Singleline + System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 Dim regexKeywert As New System.Text.RegularExpressions.Regex("^\s*([^=]*[^\s])[^=]*=(.*)", System.Text.RegularExpressions.RegexOptions.Singleline + System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-                Dim matchXXX As System.Text.RegularExpressions.Match
+                Dim reMatch As System.Text.RegularExpressions.Match
                 Dim tSectionNow As String = ""
                 Dim tSec As String = ""
-                Dim SEL As Integer = 0
+                Dim Attempt As Integer = 0
                 Dim SuccessDirect As Boolean = False
                 If sFileName = "" Then sFileName = LastFileName
 
@@ -1943,14 +1941,12 @@ Namespace EnumWindows
                                                 If Trim(VWert) = "" Then VWert = Line
                                                 If Line = String.Empty Then Continue For
                                                 If regexString.Match(Line).Success Then
-                                                    'Kommentaar 1 
-                                                    matchXXX = regexString.Match(Line)
-                                                    tSec = matchXXX.Groups(0).Value
+                                                    reMatch = regexString.Match(Line)
+                                                    tSec = reMatch.Groups(0).Value
                                                     Continue For
                                                 ElseIf regexSection.Match(Line).Success Then
-                                                    'Kommentaar 2
-                                                    matchXXX = regexSection.Match(Line)
-                                                    tSec = Trim(matchXXX.Groups(1).Value)
+                                                    reMatch = regexSection.Match(Line)
+                                                    tSec = Trim(reMatch.Groups(1).Value)
                                                     lastSection = AddSection(tSec)
                                                 ElseIf Left$(Trim(Line), 1) = "[" And Right$(Trim(Line), 1) = "]" Then
                                                     tSec = ""
@@ -1968,12 +1964,12 @@ Namespace EnumWindows
                                                 ElseIf regexKeywert.Match(Line).Success AndAlso Not lastSection Is Nothing Then
                                                     Dim zwkey As String = ""
                                                     Dim zwValue As String = ""
-                                                    Dim kzht As Integer = 0
-                                                    kzht = Split(Line, "=").Length
-                                                    If kzht = 2 Then
-                                                        matchXXX = regexKeywert.Match(Line)
-                                                        zwkey = Trim(matchXXX.Groups(1).Value)
-                                                        zwValue = Trim(matchXXX.Groups(2).Value)
+                                                    Dim PartCount As Integer = 0
+                                                    PartCount = Split(Line, "=").Length
+                                                    If PartCount = 2 Then
+                                                        reMatch = regexKeywert.Match(Line)
+                                                        zwkey = Trim(reMatch.Groups(1).Value)
+                                                        zwValue = Trim(reMatch.Groups(2).Value)
                                                     Else
                                                         zwkey = Trim(Split(Line, "=")(0))
                                                         zwValue = Trim(Right(Line, Len(Line) - InStr(Line, "=")))
@@ -2065,7 +2061,7 @@ Namespace EnumWindows
 
                     Dim fi2 As New IO.FileInfo(sFileName)
                     If fi2.Length > 10 Then
-                        For SEL = 1 To 5
+                        For Attempt = 1 To 5
                             If X Is Nothing Then
                             Else
                                 X = Nothing
@@ -2089,14 +2085,12 @@ Namespace EnumWindows
                                 If Line = String.Empty Then Continue While
                                 VWert = ""
                                 If regexString.Match(Line).Success Then
-                                    'Kommentaar 1 
-                                    matchXXX = regexString.Match(Line)
-                                    tSec = matchXXX.Groups(0).Value
+                                    reMatch = regexString.Match(Line)
+                                    tSec = reMatch.Groups(0).Value
                                     Continue While
                                 ElseIf regexSection.Match(Line).Success Then
-                                    'Kommentaar 2
-                                    matchXXX = regexSection.Match(Line)
-                                    tSec = Trim(matchXXX.Groups(1).Value)
+                                    reMatch = regexSection.Match(Line)
+                                    tSec = Trim(reMatch.Groups(1).Value)
                                     lastSection = AddSection(tSec)
                                     DataAsLines &= Line & vbCrLf
                                 ElseIf Left$(Trim(Line), 1) = "[" And Right$(Trim(Line), 1) = "]" Then
@@ -2116,12 +2110,12 @@ Namespace EnumWindows
                                 ElseIf regexKeywert.Match(Line).Success AndAlso Not lastSection Is Nothing Then
                                     Dim zwkey As String = ""
                                     Dim zwValue As String = ""
-                                    Dim kzht As Integer = 0
-                                    kzht = Split(Line, "=").Length
-                                    If kzht = 2 Then
-                                        matchXXX = regexKeywert.Match(Line)
-                                        zwkey = Trim(matchXXX.Groups(1).Value)
-                                        zwValue = Trim(matchXXX.Groups(2).Value)
+                                    Dim PartCount As Integer = 0
+                                    PartCount = Split(Line, "=").Length
+                                    If PartCount = 2 Then
+                                        reMatch = regexKeywert.Match(Line)
+                                        zwkey = Trim(reMatch.Groups(1).Value)
+                                        zwValue = Trim(reMatch.Groups(2).Value)
                                     Else
                                         zwkey = Trim(Split(Line, "=")(0))
                                         zwValue = Trim(Right(Line, Len(Line) - InStr(Line, "=")))
@@ -2163,7 +2157,7 @@ Namespace EnumWindows
             Return HasData
         End Function
 
-        Private Const Debuggging As Boolean = False
+        Private Const Debugging As Boolean = False
 
         Public Sub Save(Optional ByVal sFileName As String = "")
             If FileLoaded = False Then Load()
@@ -2221,7 +2215,7 @@ Namespace EnumWindows
                     SetKeyValue("Selravio", "LastSecond", PlainHelper.SecondsFromMidnight)
                     'Save the file to a temp file and then copy it.
                     If sFileName = "" Then sFileName = LastFileName
-                    Dim SEL As Integer = 0
+                    Dim Attempt As Integer = 0
 
                     If DataChanged = False Then
                         SaveSuccess = True
@@ -2235,7 +2229,7 @@ Namespace EnumWindows
                             CleanupFolder(tPfadFileCopy)
                             If InStr(sFileName, ":") > 0 And InStr(sFileName, "\") > 0 Then
                                 Dim X As System.IO.StreamWriter = Nothing
-                                For SEL = 1 To 5 Step 1
+                                For Attempt = 1 To 5 Step 1
                                     If Not X Is Nothing Then
                                         X = Nothing
                                     End If
@@ -2326,10 +2320,10 @@ Namespace EnumWindows
         Private Sub CleanupFolder(ByRef FileInFolder As String)
             On Error Resume Next
             Dim tPfadFileCopy As String = FileInFolder
-            Dim loopI As Integer = 0
+            Dim Countings As Integer = 0
             Dim Ext As String = ""
-            Dim loopI2 As Integer = 0
-            Dim filename As Long = 0
+            Dim DotCount As Integer = 0
+            Dim FilesCount As Long = 0
 
             If tPfadFileCopy = "" Then Exit Sub
             If FolderCleanUpDone = True Then Exit Sub
@@ -2341,21 +2335,21 @@ Namespace EnumWindows
                     If InStr(LCase(pfadDateiname), ".") > 0 Then
                         pfadVerz = Left(tPfadFileCopy, Len(tPfadFileCopy) - Len(pfadDateiname))
                         If System.IO.Directory.Exists(pfadVerz) = True Then
-                            Dim pcF() As String = System.IO.Directory.GetFiles(pfadVerz)
+                            Dim Files() As String = System.IO.Directory.GetFiles(pfadVerz)
                             Err.Clear()
-                            filename = CLng(pcF.Length)
-                            If filename > 0 Then
+                            FilesCount = CLng(Files.Length)
+                            If FilesCount > 0 Then
                                 FolderCleanUpDone = True
                                 If Err.Number = 0 Then
-                                    For Each PF As String In pcF
+                                    For Each PF As String In Files
                                         If InStr(LCase(PF), LCase(FileInFolder)) = 0 Then
-                                            loopI += 1
+                                            Countings += 1
                                             Ext = LCase(Split(PF, ".")(UBound(Split(PF, "."))))
                                             pfadDateiname = Split(PF, "\")(UBound(Split(PF, "\")))
 
                                             If Ext.Length = 32 Then
-                                                loopI2 = Split(pfadDateiname, ".").Length - 1
-                                                If loopI2 > 1 Then
+                                                DotCount = Split(pfadDateiname, ".").Length - 1
+                                                If DotCount > 1 Then
                                                     Dim n As New System.IO.FileInfo(PF)
                                                     Dim past As Date = n.LastAccessTime
                                                     Dim nowT = DateAndTime.Now
@@ -2365,8 +2359,8 @@ Namespace EnumWindows
                                                     End If
                                                 End If
                                             End If
-                                            Select Case loopI
-                                                Case Is > filename
+                                            Select Case Countings
+                                                Case Is > FilesCount
                                                     Exit For
                                             End Select
                                         End If
@@ -2391,14 +2385,14 @@ Namespace EnumWindows
                 sw.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
 
                 For Each S As IniSection In Sections
-                    If Debuggging Then Trace.WriteLine(String.Format("Writing Section: [{0}]", S.Name))
+                    If Debugging Then Trace.WriteLine(String.Format("Writing Section: [{0}]", S.Name))
                     sw.WriteLine(String.Format("[{0}]", S.Name))
                     For Each Key As IniSection.IniKey In S.Keys
                         If Key.Value <> String.Empty Then
-                            If Debuggging Then Trace.WriteLine(String.Format("Writing Key: {0}={1}", Key.Name, Key.Value))
+                            If Debugging Then Trace.WriteLine(String.Format("Writing Key: {0}={1}", Key.Name, Key.Value))
                             sw.WriteLine(String.Format("{0}={1}", Key.Name, Key.Value))
                         Else
-                            If Debuggging Then Trace.WriteLine(String.Format("Writing Key: {0}", Key.Name))
+                            If Debugging Then Trace.WriteLine(String.Format("Writing Key: {0}", Key.Name))
                             sw.WriteLine(String.Format("{0}", Key.Name))
                         End If
                     Next
@@ -2547,19 +2541,19 @@ Namespace EnumWindows
         End Function
         Public Function RemoveAllSections() As Boolean
             On Error Resume Next
-            Dim RRR As Boolean = False
+            Dim Success As Boolean = False
             ClearCaches()
             DataChanged = True
             If m_sections Is Nothing Then
                 m_sections = New Hashtable(StringComparer.InvariantCultureIgnoreCase)
-                RRR = True
+                Success = True
             Else
                 If m_sections.Count > 0 Then
                     m_sections.Clear()
                 End If
-                RRR = True
+                Success = True
             End If
-            Return RRR
+            Return Success
         End Function
         Private lastSection As IniSection
         Private LastFileName As String = ""
@@ -2708,16 +2702,16 @@ Namespace EnumWindows
         End Function
         Public Function RenameSection(ByVal sSection As String, ByVal sNewSection As String) As Boolean
             On Error Resume Next
-            Dim RRR As Boolean = False
+            Dim Success As Boolean = False
             If m_sections Is Nothing Then Load()
             Dim section As IniSection = GetSection(sSection)
             If Not section Is Nothing Then
                 DataChanged = True
-                RRR = section.SetName(sNewSection)
+                Success = section.SetName(sNewSection)
             End If
             Err.Clear()
             ClearCaches()
-            Return RRR
+            Return Success
         End Function
         Public Function RenameKey(ByVal sSection As String, ByVal sKey As String, ByVal sNewKey As String) As Boolean
             On Error Resume Next

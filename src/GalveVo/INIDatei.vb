@@ -1937,7 +1937,7 @@ Namespace GalveVo
             ''' </summary>
             Private IsLoadingSaving As Boolean = False
             Private LastAddedMemcache As String = ""
-            Private Const Debuggging As Boolean = False
+            Private Const Debugging As Boolean = False
             ''' <summary>
             ''' InvariantCultureIgnoreCase means 'Net' and 'NET' are the same section. The spelling
             ''' added first is the one that gets saved.
@@ -2096,12 +2096,12 @@ Namespace GalveVo
                                     reMatch = Nothing
                                     If regFullIniSectionfile.Match(sReadLine).Success Then
                                         reMatch = regFullIniSectionfile.Match(sReadLine)
-                                        If Debuggging Then Trace.WriteLine(System.String.Format("Skipping Comment: {0}", reMatch.Groups(0).Value))
+                                        If Debugging Then Trace.WriteLine(System.String.Format("Skipping Comment: {0}", reMatch.Groups(0).Value))
                                         ' check for section
                                     ElseIf regIniSection.Match(sReadLine).Success Then
                                         reMatch = regIniSection.Match(sReadLine)
 
-                                        If Debuggging Then Trace.WriteLine(System.String.Format("Adding section [{0}]", reMatch.Groups(1).Value))
+                                        If Debugging Then Trace.WriteLine(System.String.Format("Adding section [{0}]", reMatch.Groups(1).Value))
                                         StringCheck = Trim(reMatch.Groups(1).Value)
                                         Section = AddSection(StringCheck)
                                     ElseIf Left(Trim(sReadLine), 1) = "[" And Right(Trim(sReadLine), 1) = "]" Then
@@ -2113,7 +2113,7 @@ Namespace GalveVo
                                             If Left(sFileName, 1) = "[" Then sFileName = Trim(Right(sFileName, Len(sFileName) - 1))
                                             If Right(sFileName, 1) = "]" Then sFileName = Trim(Left(sFileName, Len(sFileName) - 1))
 
-                                            If Debuggging Then Trace.WriteLine(System.String.Format("Adding section [{0}]", sFileName))
+                                            If Debugging Then Trace.WriteLine(System.String.Format("Adding section [{0}]", sFileName))
                                             StringCheck = sFileName
                                             Section = AddSection(sFileName)
                                         End If
@@ -2121,20 +2121,20 @@ Namespace GalveVo
 
                                         reMatch = regIniValue.Match(sReadLine)
 
-                                        If Debuggging Then Trace.WriteLine(System.String.Format("Adding Key [{0}]=[{1}]", reMatch.Groups(1).Value, reMatch.Groups(2).Value))
+                                        If Debugging Then Trace.WriteLine(System.String.Format("Adding Key [{0}]=[{1}]", reMatch.Groups(1).Value, reMatch.Groups(2).Value))
                                         StringCheck = reMatch.Groups(1).Value
                                         StringCheck = reMatch.Groups(2).Value
                                         Section.AddKey(Trim(reMatch.Groups(1).Value)).Value = Trim(reMatch.Groups(2).Value)
                                     Else
                                         ' just add the unparsed data
                                         If Section IsNot Nothing Then
-                                            If Debuggging Then Trace.WriteLine(System.String.Format("Adding Key [{0}]", sReadLine))
+                                            If Debugging Then Trace.WriteLine(System.String.Format("Adding Key [{0}]", sReadLine))
                                             ' A line that is no key=value pair is kept as a key
                                             ' without a value. IniStream writes it back as a bare
                                             ' line; SaveOld leaves it out.
                                             Section.AddKey(sReadLine)
                                         Else
-                                            If Debuggging Then Trace.WriteLine(System.String.Format("Skipping unknown type of data: {0}", sReadLine))
+                                            If Debugging Then Trace.WriteLine(System.String.Format("Skipping unknown type of data: {0}", sReadLine))
                                         End If
                                     End If
                                 End If
@@ -2341,14 +2341,14 @@ Namespace GalveVo
                                                         Dim sKey As String = ""
                                                         Dim sValue2 As String = ""
 
-                                                        Dim Leerzeichencount As Integer = 0
+                                                        Dim PartCount As Integer = 0
 
                                                         ' With exactly one '=', the regex groups are used.
                                                         ' With more, the line is split at the first '=' so
                                                         ' the value keeps the rest. Example: 'url=a=b' gives
                                                         ' key 'url' and value 'a=b'.
-                                                        Leerzeichencount = Split(sReadLine, "=").Length
-                                                        If Leerzeichencount = 2 Then
+                                                        PartCount = Split(sReadLine, "=").Length
+                                                        If PartCount = 2 Then
                                                             reMatch = regIniValue.Match(sReadLine)
                                                             sKey = Trim(reMatch.Groups(1).Value)
                                                             sValue2 = Trim(reMatch.Groups(2).Value)
@@ -2514,10 +2514,10 @@ Namespace GalveVo
                                                 Dim sKey As String = ""
                                                 Dim sValue2 As String = ""
 
-                                                Dim Leerzeichencount As Integer = 0
+                                                Dim PartCount As Integer = 0
 
-                                                Leerzeichencount = Split(sReadLine, "=").Length
-                                                If Leerzeichencount = 2 Then
+                                                PartCount = Split(sReadLine, "=").Length
+                                                If PartCount = 2 Then
                                                     reMatch = regIniValue.Match(sReadLine)
                                                     sKey = Trim(reMatch.Groups(1).Value)
                                                     sValue2 = Trim(reMatch.Groups(2).Value)
@@ -2804,7 +2804,7 @@ Namespace GalveVo
                 Dim Countings As Integer = 0
 
                 Dim FoundString As String = ""
-                Dim ChichenCount As Integer = 0
+                Dim DotCount As Integer = 0
                 Dim FilesCount As Long = 0
 
                 If FileInFolder_Local <> "" And FolderCleanUpDone = False Then
@@ -2835,8 +2835,8 @@ Namespace GalveVo
 
                                                     If FoundString.Length = 32 Then
 
-                                                        ChichenCount = Split(ParentFile, ".").Length - 1
-                                                        If ChichenCount > 1 Then
+                                                        DotCount = Split(ParentFile, ".").Length - 1
+                                                        If DotCount > 1 Then
 
                                                             Dim MyFile As New System.IO.FileInfo(sFilename)
                                                             Dim MyDate As Date = MyFile.LastAccessTime
@@ -2872,35 +2872,35 @@ Namespace GalveVo
                     ' start. Unlike SaveOld, keys without a value are written as bare names, so
                     ' Load keeps them.
                     On Error Resume Next
-                    Dim Szene2Stream As New System.IO.MemoryStream()
+                    Dim MemStream As New System.IO.MemoryStream()
                     Dim IniReader As System.IO.StreamReader = Nothing
-                    Dim oMemStream As System.IO.StreamWriter = New System.IO.StreamWriter(Szene2Stream)
-                    oMemStream.BaseStream.Seek(0, IO.SeekOrigin.Begin)
+                    Dim MemWriter As System.IO.StreamWriter = New System.IO.StreamWriter(MemStream)
+                    MemWriter.BaseStream.Seek(0, IO.SeekOrigin.Begin)
                     For Each bIniFileSection As IniFile.IniSection In Sections
 
-                        If Debuggging Then Trace.WriteLine(String.Format("Writing Section: [{0}]", bIniFileSection.Name))
+                        If Debugging Then Trace.WriteLine(String.Format("Writing Section: [{0}]", bIniFileSection.Name))
 
-                        oMemStream.WriteLine(String.Format("[{0}]", bIniFileSection.Name))
+                        MemWriter.WriteLine(String.Format("[{0}]", bIniFileSection.Name))
                         For Each bIniFileSectionKey As IniFile.IniSection.IniKey In bIniFileSection.Keys
                             If bIniFileSectionKey.Value <> String.Empty Then
 
-                                If Debuggging Then Trace.WriteLine(String.Format("Writing Key: {0}={1}", bIniFileSectionKey.Name, bIniFileSectionKey.Value))
-                                oMemStream.WriteLine(String.Format("{0}={1}", bIniFileSectionKey.Name, bIniFileSectionKey.Value))
+                                If Debugging Then Trace.WriteLine(String.Format("Writing Key: {0}={1}", bIniFileSectionKey.Name, bIniFileSectionKey.Value))
+                                MemWriter.WriteLine(String.Format("{0}={1}", bIniFileSectionKey.Name, bIniFileSectionKey.Value))
 
                             Else
 
-                                If Debuggging Then Trace.WriteLine(String.Format("Writing Key: {0}", bIniFileSectionKey.Name))
-                                oMemStream.WriteLine(String.Format("{0}", bIniFileSectionKey.Name))
+                                If Debugging Then Trace.WriteLine(String.Format("Writing Key: {0}", bIniFileSectionKey.Name))
+                                MemWriter.WriteLine(String.Format("{0}", bIniFileSectionKey.Name))
 
                             End If
                         Next
                     Next
-                    oMemStream.Flush()
+                    MemWriter.Flush()
 
                     ' The writer is flushed but not closed, because closing it would also close
                     ' the MemoryStream the reader needs.
-                    IniReader = New System.IO.StreamReader(Szene2Stream)
-                    Szene2Stream.Seek(0, System.IO.SeekOrigin.Begin)
+                    IniReader = New System.IO.StreamReader(MemStream)
+                    MemStream.Seek(0, System.IO.SeekOrigin.Begin)
                     IniReader.DiscardBufferedData()
                     IniReader.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
 
