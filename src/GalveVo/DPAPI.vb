@@ -272,9 +272,7 @@ Public Class DPAPI
     ''' </summary>
     Function String2Unicode(InputString As String) As String
         On Error Resume Next
-        Dim InputStringUnicode As String
-        InputStringUnicode = System.Text.Encoding.Unicode.GetString(System.Text.Encoding.ASCII.GetBytes(InputString))
-        String2Unicode = InputStringUnicode
+        String2Unicode = System.Text.Encoding.Unicode.GetString(System.Text.Encoding.ASCII.GetBytes(InputString))
         Err.Clear()
     End Function
 
@@ -285,27 +283,25 @@ Public Class DPAPI
     ''' </summary>
     Public Shared Function EncryptForRDP(keyType As KeyType, plainText As String) As String
         On Error Resume Next
-        Dim EncyptedBite(0 To -1) As Byte
+        Dim EncryptedBytes(0 To -1) As Byte
         Dim iR As Integer = 0
-        Dim AllEncyptedHex As String = ""
-        Dim PasswordASsCI_TO_Unicode As String = System.Text.Encoding.Unicode.GetString(System.Text.Encoding.ASCII.GetBytes(plainText))
-        Dim bytePasswordASsCI_TO_Unicode() As Byte = System.Text.Encoding.UTF8.GetBytes(PasswordASsCI_TO_Unicode)
+        Dim AllEncryptedHex As String = ""
         ' Encoding.Unicode is UTF-16LE, so "ab" becomes the four bytes 61 00 62 00. The "psw"
         ' description travels inside the blob and comes back from CryptUnprotectData.
-        EncyptedBite = DPAPI.Encrypt(keyType, System.Text.Encoding.Unicode.GetBytes(plainText), System.Text.Encoding.Unicode.GetBytes(String.Empty), "psw")
-        For iR = 0 To EncyptedBite.Length - 1
+        EncryptedBytes = DPAPI.Encrypt(keyType, System.Text.Encoding.Unicode.GetBytes(plainText), System.Text.Encoding.Unicode.GetBytes(String.Empty), "psw")
+        For iR = 0 To EncryptedBytes.Length - 1
             ' Hex drops leading zeros, so "00" is prefixed and the last two characters are kept.
             ' Byte 10 gives "0A" and byte 255 gives "FF", so every byte becomes exactly two
             ' characters.
-            AllEncyptedHex = AllEncyptedHex + Right(String.Concat("00", Hex(EncyptedBite(iR))), 2)
+            AllEncryptedHex = AllEncryptedHex + Right(String.Concat("00", Hex(EncryptedBytes(iR))), 2)
         Next
-        Return AllEncyptedHex
+        Return AllEncryptedHex
 
     End Function
 
     Public Shared Sub SaveRDPFile(RDPPath As String, ByVal UserName As String, ByVal Domain As String, ByVal Password As String, ByVal Host As String, Optional ByVal AskSmartLogin As Boolean = False)
         On Error Resume Next
-        Dim sResult As String = ""
+        Dim sSavedPassword As String = ""
         Dim arrTextLines() As String = {}
         Dim arrTextLinesWritten() As String = {}
         Dim strLine As String = ""
@@ -352,8 +348,8 @@ Public Class DPAPI
                                     UserName = Trim(Split(Trim(arrTextLines(iH)), ":")(2))
                                 End If
                             Case "password 51"
-                                If Trim(sResult) = "" Then
-                                    sResult = Trim(Split(Trim(arrTextLines(iH)), ":")(2))
+                                If Trim(sSavedPassword) = "" Then
+                                    sSavedPassword = Trim(Split(Trim(arrTextLines(iH)), ":")(2))
                                 End If
                             Case "domain"
                                 If Trim(Domain) = "" Then
@@ -394,7 +390,7 @@ Public Class DPAPI
 
         ' When the file already holds a user, a host and a saved password, nothing needs to be
         ' asked.
-        If Trim(UserName) <> "" And Trim(Host) <> "" And Trim(sResult) <> "" Then
+        If Trim(UserName) <> "" And Trim(Host) <> "" And Trim(sSavedPassword) <> "" Then
             AskSmartLogin = False
         End If
 
@@ -839,11 +835,11 @@ Public Class DPAPI
     ''' </summary>
     Public Shared Function CallRDP(Optional ByVal RDPPath As String = "", Optional ByVal UserName As String = "", Optional ByVal Domain As String = "", Optional ByVal Password As String = "", Optional ByVal Host As String = "") As System.Diagnostics.Process
         On Error Resume Next
-        Dim RefinedName As String = ""
+        Dim ChosenFolder As String = ""
         Dim tempRDPPath As String = PlainHelper.TempFile
 
         Dim oDialogResult As DialogResult = DialogResult.No
-        Dim stdin As String = ""
+        Dim Arguments As String = ""
         Dim bTriggered As Boolean = False
         Dim iCards As Integer = 0
 
@@ -881,12 +877,12 @@ Public Class DPAPI
                     If System.IO.File.Exists(.FileName) = True Then
                         ' Keeps the folder part with its trailing backslash, so "C:\rdp\a.rdp"
                         ' gives "C:\rdp\".
-                        RefinedName = Left(.FileName, InStrRev(.FileName, "\"))
+                        ChosenFolder = Left(.FileName, InStrRev(.FileName, "\"))
 
                         My.Settings.rdpfile = .FileName
-                        If RefinedName <> "" Then
-                            If System.IO.Directory.Exists(RefinedName) = True Then
-                                My.Settings.InitialDir = RefinedName
+                        If ChosenFolder <> "" Then
+                            If System.IO.Directory.Exists(ChosenFolder) = True Then
+                                My.Settings.InitialDir = ChosenFolder
                             End If
                         End If
                         My.Settings.Save()
@@ -939,11 +935,11 @@ Public Class DPAPI
                         If System.IO.File.Exists(tempRDPPath) = True And Cache.AbortRDPStart = False And bTriggered = False Then
                             ' Quotes are stripped and the path is wrapped in quotes, so a path
                             ' with spaces reaches the client as one argument.
-                            stdin = """" & Replace(tempRDPPath, """", "") & """"
+                            Arguments = """" & Replace(tempRDPPath, """", "") & """"
                             Dim p As New Process()
 
                             p.StartInfo.FileName = "mstsc.exe"
-                            p.StartInfo.Arguments = stdin
+                            p.StartInfo.Arguments = Arguments
 
                             p.StartInfo.WindowStyle = ProcessWindowStyle.Maximized
                             p.Start()
