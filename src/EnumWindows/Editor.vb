@@ -20,7 +20,7 @@ Public Class Editor
     Dim forcedSaveDir As String = ""
     Dim Licenses As Integer = -1
     Dim Editor_MoveLock As Boolean = False
-    Dim node2delte As TreeNodeEx = Nothing
+    Dim node2delete As TreeNodeEx = Nothing
     Dim SaveUserBased As Boolean = False
     Dim NoTemplates As Boolean = False
     Dim AllowNodeDeletion As String = ""
@@ -30,7 +30,7 @@ Public Class Editor
     ''' "1" disables templates, HKLM being checked before HKCU. Any other result rewrites both keys
     ''' to "0".
     ''' </summary>
-    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Editor_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
         Dim tempstring As String = ""
         Me.StartPosition = FormStartPosition.Manual
@@ -226,7 +226,7 @@ Public Class Editor
         Dim MainXControls As TreeNodeEx = Nothing
         Dim MainXPos As TreeNodeEx = Nothing
         Dim MainXPriority As TreeNodeEx = Nothing
-        Dim ttt As ItemID = Nothing
+        Dim Item As ItemID = Nothing
 
         Dim counter As Integer = 0
         Dim NodeSubCounter As Integer = 0
@@ -315,7 +315,7 @@ Public Class Editor
                         MainXControls = New TreeNodeEx(("Controls"), "")
                         MainXControls.ToolTipText = PlainHelper.Translate("Control Chain")
                         NodeSubCounter = 0
-                        For Each ttt In Items2Monitor(counter).ItemPath
+                        For Each Item In Items2Monitor(counter).ItemPath
                             If (NodeSubCounter = 0) Then
                                 TextFeldTMP = "0 - Control Item"
                                 TextFeldTMP2 = PlainHelper.Translate("Define here the content of your form field")
@@ -428,13 +428,13 @@ Public Class Editor
         ' allFilteredItems stays Nothing and the full list is kept. Picking the "none" entry
         ' therefore shows everything unless a process is named that way.
         If Not (ProcessFilter = "") Then
-            Dim ttt As ItemFingerPrint
+            Dim Item As ItemFingerPrint
             Dim x As Integer = Nothing
-            For Each ttt In Items2Monitor
-                If Not (ttt.ProcessName = "") Then
-                    If (ttt.ProcessName = ProcessFilter) Then
+            For Each Item In Items2Monitor
+                If Not (Item.ProcessName = "") Then
+                    If (Item.ProcessName = ProcessFilter) Then
                         ReDim Preserve allFilteredItems(x)
-                        allFilteredItems(x) = ttt
+                        allFilteredItems(x) = Item
                         x = x + 1
                     End If
                 End If
@@ -632,7 +632,7 @@ Public Class Editor
         Dim file As String = ""
         Dim path As String = ""
         Dim forcedTrimmedSaveDir As String = PlainHelper.UserDataPath()
-        Dim tempstring10000 As String = ""
+        Dim ForceSaveUser As String = ""
         If (SelectedNode Is Nothing) Then
         ElseIf SelectedNode.Level > 0 Then
             If Err.Number = 0 Then
@@ -778,26 +778,26 @@ Public Class Editor
                         ' SaveUserBased is True it stays cached in the field for the rest of the
                         ' form's life.
                         If SaveUserBased = False Then
-                            tempstring10000 = ""
-                            tempstring10000 = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False)
-                            If Not (tempstring10000 = "1") And Not (tempstring10000 = "0") Then tempstring10000 = ""
-                            If Trim(tempstring10000) = "" Then
-                                tempstring10000 = "1"
+                            ForceSaveUser = ""
+                            ForceSaveUser = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False)
+                            If Not (ForceSaveUser = "1") And Not (ForceSaveUser = "0") Then ForceSaveUser = ""
+                            If Trim(ForceSaveUser) = "" Then
+                                ForceSaveUser = "1"
                                 SaveUserBased = True
-                                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False) = tempstring10000
+                                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\SaveUserBased", True, False) = ForceSaveUser
                             End If
-                            If Not (tempstring10000 = "1") And Not (tempstring10000 = "0") Then tempstring10000 = ""
-                            If tempstring10000 = "1" Then SaveUserBased = True
+                            If Not (ForceSaveUser = "1") And Not (ForceSaveUser = "0") Then ForceSaveUser = ""
+                            If ForceSaveUser = "1" Then SaveUserBased = True
                         End If
                         If SaveUserBased = False Then
-                            tempstring10000 = PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False)
-                            If Not (tempstring10000 = "1") And Not (tempstring10000 = "0") Then tempstring10000 = ""
-                            If Trim(tempstring10000) = "" Then
-                                tempstring10000 = "1"
+                            ForceSaveUser = PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False)
+                            If Not (ForceSaveUser = "1") And Not (ForceSaveUser = "0") Then ForceSaveUser = ""
+                            If Trim(ForceSaveUser) = "" Then
+                                ForceSaveUser = "1"
                                 SaveUserBased = True
-                                PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False) = tempstring10000
+                                PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\SSO\SaveUserBased", True, False) = ForceSaveUser
                             End If
-                            If tempstring10000 = "1" Then SaveUserBased = True
+                            If ForceSaveUser = "1" Then SaveUserBased = True
                         End If
 
                         Err.Clear()
@@ -851,7 +851,7 @@ Public Class Editor
             End If
         End If
 
-        ' Cleared after every save, so a folder chosen by Button56 applies to that one save only.
+        ' Cleared after every save, so a folder chosen by SaveToOtherMode applies to that one save only.
         forcedSaveDir = ""
         Err.Clear()
     End Sub
@@ -897,20 +897,20 @@ Public Class Editor
     ''' </summary>
     Private Sub Button4Click()
         On Error Resume Next
-        Dim tempstring2000 As String = ""
+        Dim Regvalue As String = ""
 
         Button4.Enabled = False
         If UseTemplateFiles Then
 
             ' Only HKLM is read here. A missing or invalid value is written back as "0", which
             ' keeps the save-as-template buttons visible.
-            tempstring2000 = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False))
-            If Not (tempstring2000 = "1") And Not (tempstring2000 = "0") Then tempstring2000 = ""
-            If tempstring2000 = "" Then
-                tempstring2000 = "0"
-                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False) = tempstring2000
+            Regvalue = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False))
+            If Not (Regvalue = "1") And Not (Regvalue = "0") Then Regvalue = ""
+            If Regvalue = "" Then
+                Regvalue = "0"
+                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SSO\DisableSaveAsTemplate", True, False) = Regvalue
             End If
-            If tempstring2000 = "1" Then
+            If Regvalue = "1" Then
                 Button5.Visible = False
                 Button6.Visible = False
             End If
@@ -952,12 +952,12 @@ Public Class Editor
     ''' </summary>
     Private Sub ComboBox3_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox3.SelectedIndexChanged
         On Error Resume Next
-        Dim tester As String = ""
+        Dim SelProcess As String = ""
         If FillTreeViewLock = True Then Exit Sub
-        tester = ComboBox3.Items(ComboBox3.SelectedIndex)
-        If Not (tester = "") Then
-            If Not (ProcessFilter = tester) And Not (tester = "") Then
-                ProcessFilter = tester
+        SelProcess = ComboBox3.Items(ComboBox3.SelectedIndex)
+        If Not (SelProcess = "") Then
+            If Not (ProcessFilter = SelProcess) And Not (SelProcess = "") Then
+                ProcessFilter = SelProcess
                 FillTreeView(UseTemplateFiles)
             End If
         End If
@@ -967,13 +967,13 @@ Public Class Editor
 
     Private Sub Button5_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button5.Click
         On Error Resume Next
-        Button56(sender, e)
+        SaveToOtherMode(sender, e)
         Err.Clear()
     End Sub
 
     Private Sub Button6_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button6.Click
         On Error Resume Next
-        Button56(sender, e)
+        SaveToOtherMode(sender, e)
         Err.Clear()
     End Sub
 
@@ -982,7 +982,7 @@ Public Class Editor
     ''' data folder in template mode. It then switches mode and reloads so the written copy is
     ''' shown. The switch happens even if nothing was saved.
     ''' </summary>
-    Private Sub Button56(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub SaveToOtherMode(ByVal sender As Object, ByVal e As System.EventArgs)
         On Error Resume Next
         If Not (WinAPI.TemplatePath = "") And Not (WinAPI.SSODataPath = "") Then
             If Not (UseTemplateFiles) Then
@@ -1004,7 +1004,7 @@ Public Class Editor
 
     ''' <summary>
     ''' The lock stops the settings save from re-entering this handler. The position is saved on
-    ''' every move and read back in Form1_Load.
+    ''' every move and read back in Editor_Load.
     ''' </summary>
     Private Sub Editor_Move(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Move
         On Error Resume Next
@@ -1064,7 +1064,7 @@ Public Class Editor
                     End If
 
                     If InStr(LCase(nodeUnderMouse.FilePath), LCase(configpath)) > 0 Or (AllowNodeDeletion = "1") Then
-                        node2delte = nodeUnderMouse
+                        node2delete = nodeUnderMouse
                         ContextMenuStrip1.Show(TreeViewEx1, point)
                         TreeViewEx1.SelectedNode = actualnode
                     End If
@@ -1101,9 +1101,9 @@ Public Class Editor
         On Error Resume Next
 
         Dim configpath As String = PlainHelper.UserConfigPath
-        If node2delte Is Nothing Then Exit Sub
+        If node2delete Is Nothing Then Exit Sub
 
-        If Not (node2delte.FilePath = "") Then
+        If Not (node2delete.FilePath = "") Then
 
 
             If configpath = "" Then
@@ -1124,16 +1124,16 @@ Public Class Editor
             If Not (configpath = "") Then
 
 
-                If InStr(LCase(node2delte.FilePath), LCase(configpath)) = 0 Then
+                If InStr(LCase(node2delete.FilePath), LCase(configpath)) = 0 Then
                     Err.Clear()
                     ReadAllowNodeDeletion()
                     Err.Clear()
                 End If
 
-                If InStr(LCase(node2delte.FilePath), LCase(configpath)) > 0 Or (AllowNodeDeletion = "1") Then
-                    If IO.File.Exists(node2delte.FilePath) Then
+                If InStr(LCase(node2delete.FilePath), LCase(configpath)) > 0 Or (AllowNodeDeletion = "1") Then
+                    If IO.File.Exists(node2delete.FilePath) Then
                         If Err.Number = 0 Then
-                            IO.File.Delete(node2delte.FilePath)
+                            IO.File.Delete(node2delete.FilePath)
                             TreeViewEx1.Refresh()
                             FillTreeView(UseTemplateFiles)
                             TreeViewEx1.Refresh()

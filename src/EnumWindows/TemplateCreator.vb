@@ -53,7 +53,7 @@ Public Class TemplateCreator
     ''' Reload rereads the stored settings before TemplateLocation is applied. GroupBox1 stays
     ''' disabled until CheckBox1 is checked.
     ''' </summary>
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub TemplateCreator_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
         Me.StartPosition = FormStartPosition.Manual
         My.Settings.Reload()

@@ -10,7 +10,7 @@ Public Class Editor
     Dim ProcessFilter As String = ""
     Dim forcedSaveDir As String = ""
     Dim Licenses As Integer = -1
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Editor_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
         Dim Regvalue As String = ""
 
@@ -284,7 +284,7 @@ Public Class Editor
             NodeI.VariableName = "Process Name"
             NodeI.ToolTipText = PlainHelper.Translate("Name of process to trigger this event")
             ' Duplicates are allowed here and dropped when ComboBox3 is rebuilt. filter is cleared
-            ' only in Form1_Load, so names accumulate across refills.
+            ' only in Editor_Load, so names accumulate across refills.
             filter.Items.Add(Trim(Items2Monitor(Count).ProcessName))
             Node.Nodes.Add(NodeI)
 
@@ -895,7 +895,7 @@ Exitsub:
             Button6.Text = PlainHelper.Translate("Save as template")
             ToolTip1.SetToolTip(Button4, PlainHelper.Translate("Currently you are editing active data. To switch to template data please click here"))
         Else
-            ' Leaving active mode always shows Button5 and Button6 again. Form1_Load hides them
+            ' Leaving active mode always shows Button5 and Button6 again. Editor_Load hides them
             ' afterwards when templates are off.
             UseTemplateFiles = True
             Button4.Text = PlainHelper.Translate("Use data files")
@@ -939,16 +939,16 @@ Exitsub:
     End Sub
     Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         On Error Resume Next
-        Button56(sender, e)
+        SaveToOtherMode(sender, e)
         Err.Clear()
     End Sub
 
     Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
         On Error Resume Next
-        Button56(sender, e)
+        SaveToOtherMode(sender, e)
         Err.Clear()
     End Sub
-    Private Sub Button56(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub SaveToOtherMode(ByVal sender As System.Object, ByVal e As System.EventArgs)
         On Error Resume Next
         ' Saves into the other mode's directory: templates when editing active data, active data
         ' when editing templates. If either path is empty nothing is saved, but the mode still
@@ -973,7 +973,7 @@ Exitsub:
     Dim NoTemplates As Boolean = False
     Private Sub Editor_Move(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Move
         On Error Resume Next
-        ' Setting Location in Form1_Load raises Move. The lock stops reentry while settings are
+        ' Setting Location in Editor_Load raises Move. The lock stops reentry while settings are
         ' saved.
         If Editor_MoveLock = True Then Exit Sub
         Editor_MoveLock = True
@@ -983,7 +983,7 @@ Exitsub:
         Err.Clear()
     End Sub
     Private Editor_MoveLock As Boolean = False
-    Private node2delte As EnumWindows.TreeNodeEx = Nothing
+    Private node2delete As EnumWindows.TreeNodeEx = Nothing
     Private Sub TreeViewEx1_MouseUp(sender As Object, e As MouseEventArgs) Handles TreeViewEx1.MouseUp
         On Error Resume Next
         'Show context menu
@@ -1026,7 +1026,7 @@ Exitsub:
                             Err.Clear()
                         End If
                         If InStr(LCase(tnGetNodeAt.FilePath), LCase(UserConfig)) > 0 Or AllowNodeDeletion = "1" Then
-                            node2delte = tnGetNodeAt
+                            node2delete = tnGetNodeAt
                             ContextMenuStrip1.Show(TreeViewEx1, p)
                             ' Show returns at once, and the previous selection is put back so the
                             ' edit panels keep showing it.
@@ -1067,8 +1067,8 @@ Exitsub:
         On Error Resume Next
         Dim UserConfig As String
         UserConfig = PlainHelper.UserConfigPath
-        If node2delte Is Nothing Then Exit Sub
-        If node2delte.FilePath = "" Then Exit Sub
+        If node2delete Is Nothing Then Exit Sub
+        If node2delete.FilePath = "" Then Exit Sub
         If UserConfig = "" Then
             UserConfig = PlainHelper.UserDataPath()
             If Not UserConfig = "" And PlainHelper.UserConfigPath = "" Then
@@ -1087,21 +1087,21 @@ Exitsub:
         If UserConfig = "" Then Exit Sub
 
         ' Same rule as in TreeViewEx1_MouseUp, checked again at click time.
-        If InStr(LCase(node2delte.FilePath), LCase(UserConfig)) = 0 Then
+        If InStr(LCase(node2delete.FilePath), LCase(UserConfig)) = 0 Then
             Err.Clear()
             ReadAllowNodeDeletion()
             Err.Clear()
         End If
 
-        If InStr(LCase(node2delte.FilePath), LCase(UserConfig)) = 0 Then
+        If InStr(LCase(node2delete.FilePath), LCase(UserConfig)) = 0 Then
             If Not AllowNodeDeletion = "1" Then
                 Exit Sub
             End If
         End If
-        If IO.File.Exists(node2delte.FilePath) Then
+        If IO.File.Exists(node2delete.FilePath) Then
             If Err.Number = 0 Then
                 ' Deletes the entry's XML file itself, then rebuilds the tree from disk.
-                IO.File.Delete(node2delte.FilePath)
+                IO.File.Delete(node2delete.FilePath)
                 TreeViewEx1.Refresh()
                 FillTreeView(UseTemplateFiles)
                 TreeViewEx1.Refresh()
