@@ -52,11 +52,11 @@ Public Module LaunchApp
             ' Run blocks until the context exits, so the object below is created only after that.
             Application.Run(New AppContext())
 
-            Dim myRadar = CreateObject("SelravioCertInstaller.icache")
-            If myRadar.info > 0 Then
+            Dim CertInstaller = CreateObject("SelravioCertInstaller.icache")
+            If CertInstaller.info > 0 Then
 
             End If
-            myRadar = Nothing
+            CertInstaller = Nothing
         Else
             ' A second copy in the same session exits without showing any window.
             Application.Exit()
