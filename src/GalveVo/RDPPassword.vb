@@ -132,45 +132,45 @@ Public Class RDPPassword
         'get the username and domain from the currently connected smartcard
         Dim CurrentDomain As String = Trim(domain.Text)
         Dim CurrentUser As String = Trim(user.Text)
-        Dim pin As String = ""
-        Dim tmpstr As String = ""
+        Dim CardPassword As String = ""
+        Dim CardCredentials As String = ""
         Autofill.Enabled = False
         Save.Enabled = False
-        ' Without the smartcard module tmpstr stays empty and nothing below changes.
+        ' Without the smartcard module CardCredentials stays empty and nothing below changes.
         If Not (NoSmartLoginInstalled) Then
             'if the smart login is installed, grab a password from the smartcard
             If Trim(CurrentUser) = "" Then
                 'get the username and domain from the card
-                tmpstr = UserPassword()
+                CardCredentials = UserPassword()
             ElseIf Trim(CurrentDomain) = "" Then
                 ' With a user but no domain, only the user name is used as the lookup key.
-                tmpstr = UserPassword(CurrentUser)
+                CardCredentials = UserPassword(CurrentUser)
             Else
                 'get the password from the card
-                tmpstr = UserPassword(CurrentDomain & "\" & CurrentUser)
+                CardCredentials = UserPassword(CurrentDomain & "\" & CurrentUser)
             End If
         End If
         ' These markers from UserPassword mean no usable credential. They become empty so the
         ' fields stay unchanged.
-        If tmpstr = "@!passnotfound!@" Then
-            tmpstr = ""
+        If CardCredentials = "@!passnotfound!@" Then
+            CardCredentials = ""
         End If
-        If tmpstr = "@!null!@" Then
-            tmpstr = ""
+        If CardCredentials = "@!null!@" Then
+            CardCredentials = ""
         End If
-        If tmpstr = "@!nothing!@" Then
-            tmpstr = ""
+        If CardCredentials = "@!nothing!@" Then
+            CardCredentials = ""
         End If
-        If tmpstr = "@!empty!@" Then
-            tmpstr = ""
+        If CardCredentials = "@!empty!@" Then
+            CardCredentials = ""
         End If
-        If tmpstr = "@!emptypass!@" Then
-            tmpstr = ""
+        If CardCredentials = "@!emptypass!@" Then
+            CardCredentials = ""
         End If
-        If tmpstr <> "" Then
-            If (InStr(tmpstr, "|") > 0) Then
-                pin = Split(tmpstr, "|")(1)
-                CurrentUser = Split(tmpstr, "|")(0)
+        If CardCredentials <> "" Then
+            If (InStr(CardCredentials, "|") > 0) Then
+                CardPassword = Split(CardCredentials, "|")(1)
+                CurrentUser = Split(CardCredentials, "|")(0)
                 ' A user without "\" keeps the domain already in the field.
                 If (InStr(CurrentUser, "\") > 0) Then
                     CurrentDomain = Split(CurrentUser, "\")(0)
@@ -178,8 +178,8 @@ Public Class RDPPassword
                 End If
                 domain.Text = CurrentDomain
                 user.Text = CurrentUser
-                password.Text = pin
-                password1.Text = pin
+                password.Text = CardPassword
+                password1.Text = CardPassword
                 Save_Click(sender, e)
             End If
         End If
