@@ -94,7 +94,7 @@ Public Class TemplateCreator
     ''' Logs each activated window as "pID, hWnd, process, title, class, WParam", but only while
     ''' CheckBox1 is unchecked. Checking it freezes the log while a target is chosen.
     ''' </summary>
-    Private Sub APIWin_WindowActivated1(ByVal WindowTitle As String, ByVal WindowClass As String, ByVal WindowshWnd As System.IntPtr, ByVal pID As Integer, ByVal ThreadID As Integer, ByVal CurrentProcess As System.Diagnostics.Process, ByVal TopWindow As ApiWindow, ByVal WParam As Integer) Handles APIWin.WindowActivated
+    Private Sub APIWin_WindowActivated(ByVal WindowTitle As String, ByVal WindowClass As String, ByVal WindowshWnd As System.IntPtr, ByVal pID As Integer, ByVal ThreadID As Integer, ByVal CurrentProcess As System.Diagnostics.Process, ByVal TopWindow As ApiWindow, ByVal WParam As Integer) Handles APIWin.WindowActivated
         On Error Resume Next
         Dim EditText As String = ""
         Dim Content As String = ""
@@ -130,10 +130,10 @@ Public Class TemplateCreator
     ''' Disabled windows are logged like normal activations, and the title is set as if the hook had
     ''' fired.
     ''' </summary>
-    Private Sub APIWin_WindowActivatedbutDisabled1(ByVal WindowTitle As String, ByVal WindowClass As String, ByVal WindowshWnd As System.IntPtr, ByVal pID As Integer, ByVal ThreadID As Integer, ByVal CurrentProcess As System.Diagnostics.Process, ByVal TopWindow As ApiWindow, ByVal WParam As Integer) Handles APIWin.WindowActivatedbutDisabled
+    Private Sub APIWin_WindowActivatedbutDisabled(ByVal WindowTitle As String, ByVal WindowClass As String, ByVal WindowshWnd As System.IntPtr, ByVal pID As Integer, ByVal ThreadID As Integer, ByVal CurrentProcess As System.Diagnostics.Process, ByVal TopWindow As ApiWindow, ByVal WParam As Integer) Handles APIWin.WindowActivatedbutDisabled
         On Error Resume Next
         If Me.CheckBox1.Checked = False And SSOMod.StopAll = False Then
-            APIWin_WindowActivated1(WindowTitle, WindowClass, WindowshWnd, pID, ThreadID, CurrentProcess, TopWindow, WParam)
+            APIWin_WindowActivated(WindowTitle, WindowClass, WindowshWnd, pID, ThreadID, CurrentProcess, TopWindow, WParam)
             APIWin_HookActivated(True)
         End If
         Err.Clear()
@@ -289,7 +289,6 @@ Public Class TemplateCreator
                 If SelectedText <> "" Then
                     If InStr(SelectedText, ":") > 0 Then
                         Dim Selhwnd As String = Trim(Split(SelectedText, ":")(0))
-                        Dim Seltitle As String = Trim(Split(SelectedText, ":")(1))
                         If Selhwnd <> "" Then
                             Me.TextBox1.Text = Trim(Selhwnd)
                             Err.Clear()
@@ -329,7 +328,6 @@ Public Class TemplateCreator
                 If SelectedText <> "" Then
                     If InStr(SelectedText, ":") > 0 Then
                         Dim Selhwnd As String = Trim(Split(SelectedText, ":")(0))
-                        Dim Seltitle As String = Trim(Split(SelectedText, ":")(1))
                         If Selhwnd <> "" Then
                             Me.TextBox1.Text = Trim(Selhwnd)
                             Err.Clear()
@@ -366,7 +364,6 @@ Public Class TemplateCreator
                 If SelectedText <> "" Then
                     If InStr(SelectedText, ":") > 0 Then
                         Dim Selhwnd As String = Trim(Split(SelectedText, ":")(0))
-                        Dim Seltitle As String = Trim(Split(SelectedText, ":")(1))
                         If Selhwnd <> "" Then
                             Me.TextBox1.Text = Trim(Selhwnd)
                         End If
@@ -390,16 +387,14 @@ Public Class TemplateCreator
     End Sub
 
     ''' <summary>
-    ''' Field 0 of a ListBox1 entry is the pID and field 1 is the window handle, whatever the
-    ''' variable names say. Both entry formats (from WindowActivated and from Button5) put the
-    ''' handle second.
+    ''' Field 0 of a ListBox1 entry is the pID and field 1 is the window handle. Both entry
+    ''' formats (from WindowActivated and from Button5) put the handle second.
     ''' </summary>
     Private Sub ListBox1_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListBox1.DoubleClick
         On Error Resume Next
+        Dim SelPID As String = ""
+        Dim SelectedhWnd As String = ""
         Dim Selhwnd As String = ""
-        Dim SelectedPID As String = ""
-        Dim SelectedTitle As String = ""
-        Dim Seltitle As String = ""
         Dim WinEnum As New WindowsEnumerator
         ' On a double-click with no selection, Item(-1) throws and SelectedText stays Nothing.
         ' Trim then gives "", so the body is skipped and the locks are only set and reset.
@@ -408,9 +403,9 @@ Public Class TemplateCreator
         ' replace the single chosen entry in ComboBox1 with the full process list.
         Me.ListBox1lock = True
         If Trim(SelectedText) <> "" Then
-            Selhwnd = Trim(Split(SelectedText, ",")(0))
-            SelectedPID = Trim(Split(SelectedText, ",")(1))
-            Me.TextBox1.Text = SelectedPID
+            SelPID = Trim(Split(SelectedText, ",")(0))
+            SelectedhWnd = Trim(Split(SelectedText, ",")(1))
+            Me.TextBox1.Text = SelectedhWnd
             Me.ComboBox1Lock = True
             Me.ComboBox1.Items.Clear()
             Me.ComboBox2.Items.Clear()
@@ -428,12 +423,12 @@ Public Class TemplateCreator
             Me.ComboBox1.Enabled = False
             Me.ComboBox2.Items.Clear()
             Me.ComboBox2.Sorted = True
-            If SelectedPID <> "" Then
-                Seltitle = SelectedPID
-                If Seltitle <> "" Then
-                    Me.TextBox1.Text = Trim(Seltitle)
+            If SelectedhWnd <> "" Then
+                Selhwnd = SelectedhWnd
+                If Selhwnd <> "" Then
+                    Me.TextBox1.Text = Trim(Selhwnd)
                     Err.Clear()
-                    For Each ChildWindow As ApiWindow In WinEnum.GetChildWindows(Seltitle)
+                    For Each ChildWindow As ApiWindow In WinEnum.GetChildWindows(Selhwnd)
                         If APIWin.WindowsVisible(ChildWindow.hWnd) Then
                             Me.ComboBox2.Items.Add(ChildWindow.hWnd & ": " & ChildWindow.ClassName & ": " & ChildWindow.MainWindowTitle)
                         End If
@@ -483,10 +478,6 @@ Public Class TemplateCreator
         Dim WinEnum As New WindowsEnumerator
         Dim WindowHandle As IntPtr = APIWin.WindowHandlyFromMousePos
         Dim Selhwnd As String = ""
-        Dim SelectedPID As Integer = 0
-        Dim SelectedThreadID As Integer = 0
-        Dim SelectedhWnd As IntPtr = IntPtr.Zero
-        Dim SelectedTriggerProcess As Process = Nothing
         Dim WindowIdent As ApiWindow
         APIWin.SaveFingerPrint(APIWin.Fingerprint(IntPtr.Zero), "")
         Me.ListBox1lock = True
@@ -506,12 +497,7 @@ Public Class TemplateCreator
         Me.ComboBox2.Items.Clear()
         Me.ComboBox2.Sorted = True
         If Selhwnd <> "" Then
-            SelectedhWnd = WindowStruct.Top_hWnd
-            WindowIdent = WindowStruct.Windows
             WindowIdent = WinEnum.GetWindowIdentification(Selhwnd)
-            SelectedThreadID = WindowStruct.ThreadID
-            SelectedPID = WindowStruct.pID
-            SelectedTriggerProcess = WindowStruct.TriggerProcess
             ' Written in the same "pID, hWnd, ..." style as ListBox1 entries.
             Me.ComboBox1.Text = WindowStruct.TriggerProcess.Id & ", " & Selhwnd & ", " & WindowStruct.TriggerProcess.ProcessName & ", " & WindowIdent.ClassName & ", " & WindowIdent.MainWindowTitle
             If Selhwnd <> "" Then
