@@ -4042,9 +4042,9 @@ Namespace GalveVo
                     oID.Wait()
 
                     strMapName = GetFileMappingName(lcKey)
-                    ' 4 is FILE_MAP_READ, so readers open the mapping read-only. Mappings created
-                    ' by any process can be read, not just those in m_objCache.
-                    nSharedMem = ApiHelper.OpenFileMapping(4, 0, strMapName)
+                    ' Readers open the mapping read-only. Mappings created by any process can be
+                    ' read, not just those in m_objCache.
+                    nSharedMem = ApiHelper.OpenFileMapping(Win32FileMapAccess.FILE_MAP_READ, 0, strMapName)
 
                     If nSharedMem <= 0 Then
                         Throw New System.IO.IOException("No cache named " & lcKey & " was found: " & ApiHelper.GetWin32ErrorMessage(Runtime.InteropServices.Marshal.GetLastWin32Error()))
@@ -4053,7 +4053,7 @@ Namespace GalveVo
                     oReader = Nothing
                     nMemLength = 0
                     Try
-                        nMemPtr = ApiHelper.MapViewOfFile(nSharedMem, 4, 0, 0, 4)
+                        nMemPtr = ApiHelper.MapViewOfFile(nSharedMem, Win32FileMapAccess.FILE_MAP_READ, 0, 0, 4)
                         If Object.Equals(nMemPtr, IntPtr.Zero) Then
                             Throw New System.IO.IOException("MapViewOfFailed failed: " & ApiHelper.GetWin32ErrorMessage(Runtime.InteropServices.Marshal.GetLastWin32Error()))
                         End If
@@ -4076,7 +4076,7 @@ Namespace GalveVo
                     End If
 
                     strMapName = GetFileMappingName(lcKey)
-                    nSharedMem = ApiHelper.OpenFileMapping(4, 0, strMapName)
+                    nSharedMem = ApiHelper.OpenFileMapping(Win32FileMapAccess.FILE_MAP_READ, 0, strMapName)
 
                     If nSharedMem <= 0 Then
                         Throw New System.IO.IOException("OpenFileMapping failed: " & _
