@@ -1511,7 +1511,7 @@ Namespace EnumWindows
     Private Sub WaitForLock(ByVal tIniPath As String)
         On Error Resume Next
         Dim i As Long = 0
-        Dim zw As Long = 0
+        Dim LockTime As Long = 0
         Dim Lockfile As Boolean = True
         If Lockfile = False Then
             If tIniPath <> "" Then
@@ -1529,12 +1529,12 @@ Namespace EnumWindows
                                     Exit For
                                 Else
                                     Err.Clear()
-                                    If zw = 0 Then zw = CLng(System.IO.File.ReadAllText(tIniPath & ".tlock"))
-                                    If Err.Number <> 0 Or zw = 0 Then
+                                    If LockTime = 0 Then LockTime = CLng(System.IO.File.ReadAllText(tIniPath & ".tlock"))
+                                    If Err.Number <> 0 Or LockTime = 0 Then
                                         Exit For
                                         Err.Clear()
                                     Else
-                                        If (Math.Abs(PlainHelper.SecondsFromMidnight - zw) * 1000) > ConstMaxLockWaitTimeMilliSEC Then
+                                        If (Math.Abs(PlainHelper.SecondsFromMidnight - LockTime) * 1000) > ConstMaxLockWaitTimeMilliSEC Then
                                             Exit For
                                         End If
                                     End If
@@ -1584,24 +1584,24 @@ Namespace EnumWindows
         Dim tCounter As Integer = 0
         Dim tSTR As String = ""
         Try
-            Dim toldwert As Boolean = False
-            Dim tRR As Boolean = False
-            Dim loppfad As String = ""
+            Dim bFlush As Boolean = False
+            Dim FlushIniFile As Boolean = False
+            Dim FlushPath As String = ""
             Try
                 If Pfad <> "" Then
-                    loppfad = Pfad
-                    tRR = True
+                    FlushPath = Pfad
+                    FlushIniFile = True
                 End If
             Catch ex As Exception
             End Try
-            If tRR = True Then
+            If FlushIniFile = True Then
                 For tCounter = 1 To 50
                     Try
-                        toldwert = Flush_Object2Disk()
+                        bFlush = Flush_Object2Disk()
                     Catch ex As Exception
-                        toldwert = False
+                        bFlush = False
                     End Try
-                    If (toldwert = True) Then
+                    If (bFlush = True) Then
                         Exit For
                     End If
                     System.Threading.Thread.Sleep(19)
@@ -3423,10 +3423,10 @@ Namespace EnumWindows
                     '
                     ms.Seek(0, IO.SeekOrigin.Begin)
                     Dim o As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-                    Dim oo As Object = o.Deserialize(ms)
+                    Dim Deserialized As Object = o.Deserialize(ms)
 
                     ms.Close()
-                    Return oo
+                    Return Deserialized
                 Finally
                     Dim ptr As New IntPtr(hnd)
                     ApiHelper.CloseHandle(ptr)

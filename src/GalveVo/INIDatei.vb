@@ -976,7 +976,7 @@ Namespace GalveVo
 #End Region
 
         Public Sub WertSchreiben(ByVal Sektion As String, ByVal Schlüssel As String, ByVal Wert As String, Optional ByRef ForceUnicode As String = "")
-            Dim LS As String = ""
+            Dim toldwert As String = ""
             If ForceUnicode = "1" Then UseUniCode = True
             Wert = Replace(Wert, Chr(34), "@@chr34@@")
             If UseObjectCache Then
@@ -991,8 +991,8 @@ Namespace GalveVo
                     End If
                     ' The read uses a 1024-character buffer. Values of 1024 characters or more
                     ' never match and are always written.
-                    LS = WertLesen(Sektion, Schlüssel, "", 1024, Nothing, ForceUnicode)
-                    If LS <> Wert Then
+                    toldwert = WertLesen(Sektion, Schlüssel, "", 1024, Nothing, ForceUnicode)
+                    If toldwert <> Wert Then
 
                         'Die INI-Datei, sofern sie noch nicht existiert, direkt hier anlegen, weil WritePrivateProfileString anscheinend nicht
                         'für das Anlegen von Dateien zuständig ist.
@@ -1561,18 +1561,18 @@ Namespace GalveVo
                     If KeyList.Length > 1 And KeyList(UBound(KeyList)) <> "" Then
                         If Err.Number = 0 Then
 
-                            Dim NKL() As String = New String() {}
+                            Dim NewKeyList() As String = New String() {}
 
                             For i As Integer = LBound(KeyList) To UBound(KeyList)
                                 Err.Clear()
                                 If Trim(KeyList(i)) <> "" Then
                                     If Err.Number = 0 And InStr(KeyList(i), "=") > 0 Then
-                                        Array.Resize(NKL, NKL.Length + 1)
-                                        NKL(NKL.Length - 1) = KeyList(i)
+                                        Array.Resize(NewKeyList, NewKeyList.Length + 1)
+                                        NewKeyList(NewKeyList.Length - 1) = KeyList(i)
                                     End If
                                 End If
                             Next
-                            KeyList = NKL
+                            KeyList = NewKeyList
                         End If
                     End If
                 End If
