@@ -392,7 +392,6 @@ Public Class TemplateCreator
     ''' </summary>
     Private Sub ListBox1_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListBox1.DoubleClick
         On Error Resume Next
-        Dim SelPID As String = ""
         Dim SelectedhWnd As String = ""
         Dim Selhwnd As String = ""
         Dim WinEnum As New WindowsEnumerator
@@ -403,7 +402,6 @@ Public Class TemplateCreator
         ' replace the single chosen entry in ComboBox1 with the full process list.
         Me.ListBox1lock = True
         If Trim(SelectedText) <> "" Then
-            SelPID = Trim(Split(SelectedText, ",")(0))
             SelectedhWnd = Trim(Split(SelectedText, ",")(1))
             Me.TextBox1.Text = SelectedhWnd
             Me.ComboBox1Lock = True
