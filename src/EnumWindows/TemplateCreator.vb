@@ -393,7 +393,6 @@ Public Class TemplateCreator
     Private Sub ListBox1_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListBox1.DoubleClick
         On Error Resume Next
         Dim SelectedhWnd As String = ""
-        Dim Selhwnd As String = ""
         Dim WinEnum As New WindowsEnumerator
         ' On a double-click with no selection, Item(-1) throws and SelectedText stays Nothing.
         ' Trim then gives "", so the body is skipped and the locks are only set and reset.
@@ -422,16 +421,13 @@ Public Class TemplateCreator
             Me.ComboBox2.Items.Clear()
             Me.ComboBox2.Sorted = True
             If SelectedhWnd <> "" Then
-                Selhwnd = SelectedhWnd
-                If Selhwnd <> "" Then
-                    Me.TextBox1.Text = Trim(Selhwnd)
-                    Err.Clear()
-                    For Each ChildWindow As ApiWindow In WinEnum.GetChildWindows(Selhwnd)
-                        If APIWin.WindowsVisible(ChildWindow.hWnd) Then
-                            Me.ComboBox2.Items.Add(ChildWindow.hWnd & ": " & ChildWindow.ClassName & ": " & ChildWindow.MainWindowTitle)
-                        End If
-                    Next
-                End If
+                Me.TextBox1.Text = Trim(SelectedhWnd)
+                Err.Clear()
+                For Each ChildWindow As ApiWindow In WinEnum.GetChildWindows(SelectedhWnd)
+                    If APIWin.WindowsVisible(ChildWindow.hWnd) Then
+                        Me.ComboBox2.Items.Add(ChildWindow.hWnd & ": " & ChildWindow.ClassName & ": " & ChildWindow.MainWindowTitle)
+                    End If
+                Next
             End If
             Me.ComboBox1Lock = False
         End If
